@@ -401,7 +401,8 @@ cont:
   Private m_UserState As String = "ONLINE"
   Private m_Availability As String = "UNKNOWN"
   Private m_AvailabilityUntil As DateTime = DateTime.MinValue
-  Private m_Config As dbPacket = New dbPacket("Configuration")
+  Friend m_Config As dbPacket = New dbPacket("Configuration")
+  Friend ConfigTemp As dbPacket
   Private m_Ready As Boolean = False
   Private m_ConfigChanged As Boolean = False
   Private m_Log As dbPacket = New dbPacket("Log")
@@ -422,7 +423,7 @@ cont:
   ''' </summary>
   Private Connections(0) As Connection
   Private m_MinSearchLen As Integer = 6
-  Private m_DevTelephony As DeviceTelephony = Nothing
+  Private m_DevTelephony As IDeviceTelephony = Nothing
   Private syncDeviceEvent As Object = New Object
 
   Private m_ContactFile As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) _
@@ -434,7 +435,7 @@ cont:
   Private m_CloudKey As String = ""
   Private m_CloudUrl As String = "https://apps.cloudcontacts.example/cloudcontacts/api/v1/"
 
-  Private m_Translate As Dictionary(Of String, String) = Nothing
+  Private m_Translate As UCClient.Translation = Nothing
 
   Private m_LocalData As dbPacket = New dbPacket
   Private m_AudioConfig As dbPacket = New dbPacket

@@ -397,7 +397,7 @@ errorhandler:
             callee = sTel
             calleeDisplayName = sName
         End If
-        Dim vConnection As Connection = GetConnection()
+        Dim vConnection As Connection = GetConnection("", "Connected")
         If Not vConnection Is Nothing AndAlso vConnection.Value("HostId") = sessionId Then Exit Function
         PostConnection(sessionId, "CONNECTED", caller, callerDisplayName, callee, calleeDisplayName)
         Exit Function

@@ -26,8 +26,6 @@ Partial Public Class Device
     Implements UCClient.Interfaces.IDeviceVideo
     Implements PortSIP.SIPCallbackEvents
 
-    Private Property m_DevUc As UCClient.Interfaces.IDeviceAll
-
     Public Function GetProperty(ByVal sProperty As String) As Object Implements UCClient.Interfaces.IComponent.GetProperty
         ' The handler sits above localExit and is jumped over. After an error, Resume Next
         ' continues at the statement after the failing one, so a failed step does not abort the
@@ -384,6 +382,8 @@ localExit:
                 End If
 
             Case "SESSION"
+
+                gSession = value
 
             Case "AUDIO"
 

@@ -1,0 +1,96 @@
+' Stand-in for the Jet / ACE OLE DB engine, which Mono does not have: the System.Data.OleDb
+' classes that devSip uses, handing each call on to SQLite (Mono.Data.Sqlite). Compiled into
+' devSip only off Windows. The connection string's "Data source=" names the file; the provider
+' is not checked.
+Imports Mono.Data.Sqlite
+
+Namespace Global.System.Data.OleDb
+
+    Public Class OleDbConnection
+        Implements IDisposable
+        Friend ReadOnly Sqlite As New SqliteConnection
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(sConnectionString As String)
+            ConnectionString = sConnectionString
+        End Sub
+
+        Public Property ConnectionString As String
+
+        Public Sub Open()
+            Dim sFile As String = Mid(ConnectionString, InStr(1, ConnectionString, "Data source=", CompareMethod.Text) + 12)
+            Sqlite.ConnectionString = "Data Source=" & Split(sFile, ";")(0).Replace("\", "/")
+            Sqlite.Open()
+        End Sub
+
+        Public ReadOnly Property State As ConnectionState
+            Get
+                Return Sqlite.State
+            End Get
+        End Property
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Sqlite.Dispose()
+        End Sub
+    End Class
+
+    Public Class OleDbParameterCollection
+        Friend ReadOnly Command As SqliteCommand
+
+        Friend Sub New(oCommand As SqliteCommand)
+            Command = oCommand
+        End Sub
+
+        ''' <summary>"?" parameters bind by position, "@name" ones by name.</summary>
+        Public Function AddWithValue(sName As String, vValue As Object) As SqliteParameter
+            Dim p As New SqliteParameter With {.Value = vValue}
+            If sName <> "?" Then p.ParameterName = sName
+            Command.Parameters.Add(p)
+            Return p
+        End Function
+    End Class
+
+    Public Class OleDbCommand
+        Implements IDisposable
+        Private ReadOnly m_Command As SqliteCommand
+        Public ReadOnly Parameters As OleDbParameterCollection
+
+        Public Sub New(sSql As String, oConnection As OleDbConnection)
+            m_Command = New SqliteCommand(sSql, oConnection.Sqlite)
+            Parameters = New OleDbParameterCollection(m_Command)
+        End Sub
+
+        Public Function ExecuteReader() As OleDbDataReader
+            Return New OleDbDataReader(m_Command.ExecuteReader())
+        End Function
+
+        Public Function ExecuteNonQuery() As Integer
+            Return m_Command.ExecuteNonQuery()
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            m_Command.Dispose()
+        End Sub
+    End Class
+
+    Public Class OleDbDataReader
+        Private ReadOnly m_Reader As SqliteDataReader
+
+        Friend Sub New(oReader As SqliteDataReader)
+            m_Reader = oReader
+        End Sub
+
+        Public Function Read() As Boolean
+            Return m_Reader.Read()
+        End Function
+
+        Default Public ReadOnly Property Item(sName As String) As Object
+            Get
+                Return m_Reader(sName)
+            End Get
+        End Property
+    End Class
+
+End Namespace
