@@ -316,7 +316,7 @@ err_:
         m_Contacts.Value("Id" & sEntityId) = ""
         My.Computer.FileSystem.WriteAllText(m_ContactFile, m_Contacts.OuterXml, False)
 
-        PostEvent("CONTACTREMOVE", New UCClient.dbPacket("Packet", "Id=" & Id))
+        PostEvent("CONTACTREMOVE", New UCClient.dbPacket("Packet", "Id=" & sEntityId))
 
         Return New UCClient.dbResult("SUCCESS")
 

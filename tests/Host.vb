@@ -1,0 +1,112 @@
+' Test helpers: the host's part (as the example does it), the events a device posts, the PBX
+' stand-in (sipp) and the example run as a child process.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Class Host
+    Public Shared ReadOnly Root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", ".."))
+    Public Shared ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "devSipTests")
+
+    Public ReadOnly Device As devSip.Device
+    Public ReadOnly Events As New List(Of dbPacket)
+
+    Shared Sub New()
+        ' Contacts.dat and the call history go to a folder of the tests' own.
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Home, "config"))
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Home, "data"))
+        ' Loaded devices keep reloading themselves on pool threads, which Mono's shutdown waits
+        ' for: once the runner is done, the process ends with the runner's exit code.
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() _exit(Environment.ExitCode)
+    End Sub
+
+    <Runtime.InteropServices.DllImport("libc")>
+    Private Shared Sub _exit(iCode As Integer)
+    End Sub
+
+    ''' <summary>The settings of the example, with sConfig ("Key=Value,…") over its Configuration.</summary>
+    Public Shared Function Settings(Optional sConfig As String = "", Optional sBranding2 As String = "Id=BRANDNONE") As dbPacket
+        Dim x As dbPacket = UCDatabase.StringToPacket(File.ReadAllText(Path.Combine(Root, "example", "settings.xml")))
+        x.SubPacket("Configuration").Merge(New dbPacket("Configuration", sConfig))
+        x.SubPacket("Branding2") = New dbPacket("Branding2", sBranding2)
+        Return x
+    End Function
+
+    ''' <summary>Creates, sets up and initialises devSip.Device as the host does.</summary>
+    Public Sub New(Optional xSettings As dbPacket = Nothing)
+        If xSettings Is Nothing Then xSettings = Settings()
+        Device = AccountManagementGlobal.CreateDevice("devSip.dll", "devSip.Device")
+        AddHandler Device.DeviceEvent, Sub(p)
+                                           SyncLock Events
+                                               Events.Add(p.Clone(""))
+                                           End SyncLock
+                                       End Sub
+        Device.SetProperty("Branding", New Branding(xSettings.SubPacket("Branding")))
+        Device.SetProperty("Branding2", New Branding(xSettings.SubPacket("Branding2")))
+        Device.SetProperty("Translation", New Translation)
+        Device.SetProperty("Session", New Session)
+        Device.SetProperty("Audio", xSettings.SubPacket("Audio").Clone(""))
+        Device.Initialize(xSettings.SubPacket("Configuration").Clone(""))
+    End Sub
+
+    ''' <summary>The first event (after iFrom) that fits, waiting up to iSeconds; Nothing if none.</summary>
+    Public Function WaitFor(fFits As Func(Of dbPacket, Boolean), Optional iSeconds As Integer = 10, Optional iFrom As Integer = 0) As dbPacket
+        Dim tEnd As Date = Now.AddSeconds(iSeconds)
+        Do
+            SyncLock Events
+                For i As Integer = iFrom To Events.Count - 1
+                    If fFits(Events(i)) Then Return Events(i)
+                Next
+            End SyncLock
+            If Now > tEnd Then Return Nothing
+            Application.DoEvents()
+            Thread.Sleep(50)
+        Loop
+    End Function
+
+    Public Function WaitForState(sState As String, Optional iSeconds As Integer = 10, Optional iFrom As Integer = 0) As dbPacket
+        Return WaitFor(Function(p) p.Value("Event") = "STATEUPDATE" AndAlso p.Value("State") = sState, iSeconds, iFrom)
+    End Function
+
+    Public Function WaitForCall(sState As String, Optional iSeconds As Integer = 10, Optional iFrom As Integer = 0) As dbPacket
+        Return WaitFor(Function(p) p.Value("Event") Like "CONNECTION*" AndAlso p.Value("State") = sState, iSeconds, iFrom)
+    End Function
+
+    ''' <summary>Runs the example (the program's start) with sArgs, feeding it sInput; what it prints.</summary>
+    Public Shared Function RunExample(sArgs As String, sInput As String, Optional iSeconds As Integer = 60) As String
+        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "UCExample.exe") & """ " & sArgs) With {
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        Using p As Process = Process.Start(psi)
+            p.StandardInput.Write(sInput)
+            p.StandardInput.Close()
+            Dim sOut As String = p.StandardOutput.ReadToEnd()
+            If Not p.WaitForExit(iSeconds * 1000) Then p.Kill()
+            Return sOut
+        End Using
+    End Function
+End Class
+
+''' <summary>The PBX stand-in: sipp playing stubs/pbx/pbx.xml on 127.0.0.1:5070.</summary>
+Public Class Pbx
+    Implements IDisposable
+    Public Const Port As Integer = 5070
+    Public Const MediaPort As Integer = 17010
+    Private ReadOnly m_Sipp As Process
+
+    Public Sub New()
+        m_Sipp = Sipp("pbx.xml", "-p " & Port & " -key pass secret -key mediaport " & MediaPort)
+        Thread.Sleep(500)
+    End Sub
+
+    ''' <summary>Starts sipp with a scenario of stubs/pbx on 127.0.0.1.</summary>
+    Public Shared Function Sipp(sScenario As String, sArgs As String) As Process
+        Dim psi As New ProcessStartInfo("sipp", "-sf """ & Path.Combine(Host.Root, "stubs", "pbx", sScenario) & """ -i 127.0.0.1 -nostdin " & sArgs) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        Dim p As Process = Process.Start(psi)
+        p.BeginOutputReadLine()
+        p.BeginErrorReadLine()
+        Return p
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not m_Sipp.HasExited Then m_Sipp.Kill()
+    End Sub
+End Class
