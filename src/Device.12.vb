@@ -256,7 +256,7 @@ ErrProc:
 			For Each oConn As Connection In Connections
 				If Not oConn Is Nothing Then
 					With oConn
-						PostConnectionEvent(.Id, oConn.Value("State"), New dbPacket("", "Refresh=1"))
+						PostConnectionEvent(.HostId, oConn.Value("State"), New dbPacket("", "Refresh=1"))
 					End With
 				End If
 			Next

@@ -281,12 +281,12 @@ L1:
         ' calls.
         oCon = GetConnection("", "Connected")
         If oCon IsNot Nothing Then
-            If Val(oCon.Id) > 0 Then
+            If Val(oCon.HostId) > 0 Then
                 If iRes >= 0 Then
                     AddSipLog("Hold: " & oCon.Id)
                     iRes = m_sdkLib.hold(CInt(Val(oCon.HostId)))
                     If iRes = 0 Or iRes = PortSIP.PortSIP_Errors.ECoreCallAlreadyHold Then
-                        PostConnection(oCon.Id, "HELD")
+                        PostConnection(oCon.HostId, "HELD")
                     End If
                 End If
             End If
@@ -380,7 +380,7 @@ L1:
         If oCon IsNot Nothing Then
             iRes = m_sdkLib.hold(oCon.HostId)
             If iRes = 0 Or iRes = PortSIP.PortSIP_Errors.ECoreCallAlreadyHold Then
-                PostConnection(oCon.Id, "HELD")
+                PostConnection(oCon.HostId, "HELD")
             End If
         End If
         oCon = GetConnection(ConnectionId, "Held,HeldXfer")
@@ -423,9 +423,9 @@ L1:
                         iRes = m_sdkLib.refer(CInt(Val(oCon.HostId)), sDest)
                     Else
                         ' Managed blind transfer: the consult call is already dialing. After a
-                        ' delay, TransferComplete runs off this thread with the held call's host
-                        ' id and the new call id.
-                        ThreadPool.QueueUserWorkItem(New WaitCallback(AddressOf DelayedTransfer), New Object() {oCon.HostId, oRes.Value("CallId")})
+                        ' delay, TransferComplete runs off this thread with the held call's
+                        ' connection id and the new call's.
+                        ThreadPool.QueueUserWorkItem(New WaitCallback(AddressOf DelayedTransfer), New Object() {oCon.Id, GetConnectionFromHostId(oRes.Value("CallId")).Id})
                     End If
                 End If
             End If
@@ -453,7 +453,8 @@ L0:
         Resume Next
 L1:
         ' The pause gives the consult call time to progress before TransferComplete inspects its
-        ' state. state holds {held host id, consult call id}, and & "" turns Nothing into "".
+        ' state. state holds {held connection id, consult connection id}, and & "" turns Nothing
+        ' into "".
         Thread.Sleep(1000)
         TransferComplete(state(0) & "", state(1) & "")
 
@@ -563,7 +564,7 @@ L1:
         If oCon Is Nothing Then
             ' Falls back to the call held by the last SetupTransfer when the given id no longer
             ' matches a held call.
-            oCon = GetConnection(m_TransferHeldId)
+            oCon = GetConnectionFromHostId(m_TransferHeldId)
         End If
         If oCon IsNot Nothing Then
             Unhold(oCon.Id)
@@ -604,7 +605,7 @@ L1:
                 ' Double blind with a known number drops the consult call and blind-refers the
                 ' held call to that number.
                 If m_DoubleBlind AndAlso Len(sNum) > 0 Then
-                    Hangup(oConsult.HostId)
+                    Hangup(oConsult.Id)
                     iRes = m_sdkLib.refer(CInt(Val(oHeld.HostId)), sNum)
                 Else
                     ' Otherwise the transfer is parked: the destination and consult id are stored,

@@ -70,6 +70,11 @@ Public Class Host
         Return WaitFor(Function(p) p.Value("Event") Like "CONNECTION*" AndAlso p.Value("State") = sState, iSeconds, iFrom)
     End Function
 
+    ''' <summary>The CONNECTIONREMOVE event that a cleared call posts.</summary>
+    Public Function WaitForCleared(Optional iSeconds As Integer = 10, Optional iFrom As Integer = 0) As dbPacket
+        Return WaitFor(Function(p) p.Value("Event") = "CONNECTIONREMOVE" AndAlso p.HasValue("Id"), iSeconds, iFrom)
+    End Function
+
     ''' <summary>Runs the example (the program's start) with sArgs, feeding it sInput; what it prints.</summary>
     Public Shared Function RunExample(sArgs As String, sInput As String, Optional iSeconds As Integer = 60) As String
         Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "UCExample.exe") & """ " & sArgs) With {

@@ -613,7 +613,7 @@ Namespace PortSIP
             sb.Append(" IN IP4 " & m_LocalIP & vbCrLf & "s=-" & vbCrLf & "c=IN IP4 " & m_LocalIP & vbCrLf & "t=0 0" & vbCrLf)
             sb.Append("m=audio " & iPort & " RTP/AVP " & If(Len(sPts) > 0, sPts & " ", "") & "101" & vbCrLf)
             For Each c As AUDIOCODEC_TYPE In m_Codecs
-                sb.Append("a=rtpmap:" & CInt(c) & " " & Mid(c.ToString(), 11) & If(c = AUDIOCODEC_TYPE.AUDIOCODEC_OPUS, "/48000/2", "/8000") & vbCrLf)
+                sb.Append("a=rtpmap:" & CInt(c) & " " & Mid(c.ToString(), 12) & If(c = AUDIOCODEC_TYPE.AUDIOCODEC_OPUS, "/48000/2", "/8000") & vbCrLf)
             Next
             sb.Append("a=rtpmap:101 telephone-event/8000" & vbCrLf & "a=fmtp:101 0-15" & vbCrLf & "a=" & sDirection & vbCrLf)
             m.Body = sb.ToString()
