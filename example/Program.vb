@@ -26,6 +26,7 @@ Module Program
         Dim t As New Thread(AddressOf ReadCommands) With {.IsBackground = True}
         t.Start()
         Application.Run()
+        Environment.Exit(0)
     End Sub
 
     Private Sub Print(sKind As String, sText As String)

@@ -95,15 +95,15 @@ localExit:
 
             Case "CONFIGURATION1"
 
-                Return New ConfigControl2
+                Return New ConfigControl2 With {.m_Device = Me}
 
             Case "CONFIGURATIONCONTROL"
 
                 ' The configuration control shown depends on whether a PBX SIP value is set.
                 If Len(m_PbxSip) > 0 Then
-                    Return New ConfigControl2
+                    Return New ConfigControl2 With {.m_Device = Me}
                 Else
-                    Return New ConfigControl
+                    Return New ConfigControl With {.m_Device = Me}
                 End If
 
             Case "SETTINGS"
