@@ -83,22 +83,6 @@ Public Class DataTests
         Assert.Equal({"00612345678"}, Dialled("LocationAreaId=6,LocationCountry=39,LocationArea=06,TrunkAccess=0", "06 1234 5678"))
     End Sub
 
-    ''' <summary>Runs fAction on the UI thread once the dialog opens, as its user would.</summary>
-    Private Shared Sub WhenOpen(Of T As Form)(fAction As Action(Of T))
-        Dim tmr As New Windows.Forms.Timer With {.Interval = 200}
-        AddHandler tmr.Tick, Sub()
-                                 Dim frm As T = Application.OpenForms.OfType(Of T)().FirstOrDefault()
-                                 If frm Is Nothing OrElse Not frm.Visible Then Exit Sub
-                                 tmr.Stop()
-                                 fAction(frm)
-                             End Sub
-        tmr.Start()
-    End Sub
-
-    Private Shared Function Field(ctl As Control, sName As String) As Control
-        Return ctl.Controls.Find(sName, True)(0)
-    End Function
-
     <Fact>
     Public Sub ConfigControlShowsAndReturnsTheConfiguration()
         Dim h As New Host
@@ -108,25 +92,35 @@ Public Class DataTests
             frm.Show()
             ctl.SetValues(New dbPacket("Configuration", "Id=C1,Server=pbx.example,Device=200,Username=u200,Password=" & Common.EncodeText("pw") &
                                        ",Proxy=127.0.0.1:5070,TrunkAccess=9,LocationCountryId=1,LocationAreaId=2"))
-            Dim cmbArea As ComboBox = Field(ctl, "locArea")
+            Dim cmbArea As ComboBox = Host.Field(ctl, "locArea")
             For i As Integer = 1 To 40
                 Application.DoEvents()
                 If cmbArea.Items.Count > 0 Then Exit For
                 Thread.Sleep(50)
             Next
-            Assert.Equal("pbx.example", Field(ctl, "setDomain").Text)
-            Assert.Equal("44 - United Kingdom", Field(ctl, "locCountry").Text)
+            Assert.Equal("pbx.example", Host.Field(ctl, "setDomain").Text)
+            Assert.Equal("44 - United Kingdom", Host.Field(ctl, "locCountry").Text)
             Assert.Equal("0161 - Manchester", cmbArea.Text)
             Dim x As dbPacket = ctl.GetValues()
             Assert.Equal("C1|pbx.example|200|u200|pw|127.0.0.1:5070|9|44|2|0161|1",
                          String.Join("|", x("Id"), x("Server"), x("Device"), x("Username"), Common.DecodeText(x("Password")), x("Proxy"), x("TrunkAccess"),
                                      x("LocationCountry"), x("LocationAreaId"), x("LocationArea"), x("LocationCountryId")))
             ' The serial's eighth character checks the other seven.
-            Dim lblValid As Label = Field(ctl, "picSerialValid")
-            Field(ctl, "licSerial").Text = "1111111E"
+            Dim lblValid As Label = Host.Field(ctl, "picSerialValid")
+            Host.Field(ctl, "licSerial").Text = "1111111E"
             Assert.Equal(160, CType(lblValid.Image, Drawing.Bitmap).GetPixel(8, 8).G)
-            Field(ctl, "licSerial").Text = "1111111F"
+            Host.Field(ctl, "licSerial").Text = "1111111F"
             Assert.Equal(200, CType(lblValid.Image, Drawing.Bitmap).GetPixel(8, 8).R)
+            ' Set asks the licence server, which cannot be reached: the error is shown and the
+            ' stored serial cleared.
+            Dim sCaption As String = ""
+            Host.WhenOpen("MessageBoxForm", Sub(f)
+                                                sCaption = f.Text
+                                                f.Close()
+                                            End Sub)
+            CType(Host.Field(ctl, "licSetRelease"), Button).PerformClick()
+            Assert.Equal("Error", sCaption)
+            Assert.Equal("", My.Computer.Registry.GetValue(h.Device.RegistryKey(), "Serial", "x"))
         End Using
     End Sub
 
@@ -134,12 +128,12 @@ Public Class DataTests
     Public Sub ConfigureDialogOkAndCancel()
         Dim h As New Host
         Dim xConfig As New dbPacket("Configuration", "Id=C2,Server=old.example,Device=200")
-        WhenOpen(Of devSip.frmConfig)(Sub(frm)
-                                          Field(frm, "setDomain").Text = "new.example"
-                                          frm.OK.PerformClick()
-                                      End Sub)
+        Host.WhenOpen("frmConfig", Sub(frm)
+                                       Host.Field(frm, "setDomain").Text = "new.example"
+                                       CType(frm, devSip.frmConfig).OK.PerformClick()
+                                   End Sub)
         Assert.Equal("new.example", h.Device.Configure(xConfig).Value("Server"))
-        WhenOpen(Of devSip.frmConfig)(Sub(frm) frm.Cancel.PerformClick())
+        Host.WhenOpen("frmConfig", Sub(frm) CType(frm, devSip.frmConfig).Cancel.PerformClick())
         Assert.Equal("old.example", h.Device.Configure(xConfig).Value("Server"))
     End Sub
 
@@ -149,7 +143,7 @@ Public Class DataTests
         Assert.Equal("Configuration1", CType(h.Device.GetProperty("CONFIGURATIONCONTROLS"), dbPacket).Value("Page1\Id"))
         Dim ctl As devSip.ConfigControl2 = h.Device.GetProperty("CONFIGURATION1")
         ctl.SetValues(New dbPacket("Configuration", "Id=C3,Device=300,Password=pw"))
-        Assert.Equal("300", Field(ctl, "setDevice").Text)
+        Assert.Equal("300", Host.Field(ctl, "setDevice").Text)
         Dim x As dbPacket = ctl.GetValues()
         Assert.Equal("C3|300|pw", String.Join("|", x("Id"), x("Device"), x("Password")))
     End Sub

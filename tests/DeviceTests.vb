@@ -154,4 +154,18 @@ Public Class DeviceTests
         d.Delete("Contact", xFound.Id)
     End Sub
 
+    <Fact>
+    Public Sub SelectDevices()
+        Dim h As New Host
+        ' Saved devices come checked; Up moves the selected one; OK gives the checked ones in order.
+        Host.WhenOpen("frmSelectDevice", Sub(frm)
+                                             CType(Host.Field(frm, "lstDevices"), CheckedListBox).SelectedIndex = 1
+                                             CType(Host.Field(frm, "btnUp"), Button).PerformClick()
+                                             CType(Host.Field(frm, "OK"), Button).PerformClick()
+                                         End Sub)
+        Assert.Equal("B; A", h.Device.GetProperty("DEVICESELECT:Microphone:A; B"))
+        Host.WhenOpen("frmSelectDevice", Sub(frm) CType(Host.Field(frm, "Cancel"), Button).PerformClick())
+        Assert.Null(h.Device.GetProperty("DEVICESELECT:Speaker:A"))
+    End Sub
+
 End Class

@@ -75,6 +75,22 @@ Public Class Host
         Return WaitFor(Function(p) p.Value("Event") = "CONNECTIONREMOVE" AndAlso p.HasValue("Id"), iSeconds, iFrom)
     End Function
 
+    ''' <summary>Runs fAction on the UI thread once the dialog of class sClass opens, as its user would.</summary>
+    Public Shared Sub WhenOpen(sClass As String, fAction As Action(Of Form))
+        Dim tmr As New Windows.Forms.Timer With {.Interval = 200}
+        AddHandler tmr.Tick, Sub()
+                                 Dim frm As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = sClass AndAlso f.Visible)
+                                 If frm Is Nothing Then Exit Sub
+                                 tmr.Stop()
+                                 fAction(frm)
+                             End Sub
+        tmr.Start()
+    End Sub
+
+    Public Shared Function Field(ctl As Control, sName As String) As Control
+        Return ctl.Controls.Find(sName, True)(0)
+    End Function
+
     ''' <summary>Runs the example (the program's start) with sArgs, feeding it sInput; what it prints.</summary>
     Public Shared Function RunExample(sArgs As String, sInput As String, Optional iSeconds As Integer = 60) As String
         Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "UCExample.exe") & """ " & sArgs) With {
