@@ -37,11 +37,12 @@ ErrorHandler:
 SkipErrorHandler:
 
         Dim sPassword As String = ""
+        m_CloudUrl = m_Branding2.GetText("CloudContactsUrl", m_CloudUrl)
 
         ' Create the body to log-in
         Dim cxBody As New dbPacket
         cxBody.Value("username") = m_Config.Value("User")
-        cxBody.Value("password") = m_Config.Value("Password")
+        cxBody.Value("password") = DecodeText(m_Config.Value("Password"))
         cxBody.Value("partner") = m_Branding2.GetText("CloudContacts", "")
         cxBody.Value("mode") = "group"
 

@@ -6,7 +6,8 @@ Namespace UCClient
 
     ''' <summary>
     ''' An XML element addressed by paths such as "Call\CallerContact\Tel". Names match ignoring
-    ''' case; a leading "\" starts at the document root. A packet without element is not Valid.
+    ''' case; a leading "\" starts at the document root. A packet without element is not Valid:
+    ''' New dbPacket() has none until a value is written, which makes it a "Packet".
     ''' </summary>
     Public Class dbPacket
         Implements IEnumerable
@@ -15,7 +16,6 @@ Namespace UCClient
         Public ToStringName As String = ""
 
         Public Sub New()
-            Me.New("Packet")
         End Sub
 
         Public Sub New(sName As String)
@@ -80,6 +80,7 @@ Namespace UCClient
 
         ''' <summary>Finds the element at sPath, creating the missing ones when bCreate.</summary>
         Private Function Find(sPath As String, bCreate As Boolean) As XmlElement
+            If m_Element Is Nothing AndAlso bCreate Then m_Element = New dbPacket("Packet").m_Element
             If m_Element Is Nothing Then Return Nothing
             Dim xNode As XmlNode = m_Element
             If Left(sPath, 1) = "\" Then xNode = m_Element.OwnerDocument : sPath = Mid(sPath, 2)
@@ -178,7 +179,8 @@ Namespace UCClient
 
         Public Sub Append(xPacket As dbPacket)
             If xPacket Is Nothing OrElse Not xPacket.Valid Then Exit Sub
-            m_Element.AppendChild(m_Element.OwnerDocument.ImportNode(xPacket.m_Element, True))
+            Dim xRoot As XmlElement = Find("", True)
+            xRoot.AppendChild(xRoot.OwnerDocument.ImportNode(xPacket.m_Element, True))
         End Sub
 
         Public Sub Remove(sPath As String)
@@ -203,7 +205,7 @@ Namespace UCClient
         ''' <summary>Copies every value of xPacket over this one; bClear empties this one first.</summary>
         Public Sub Merge(xPacket As dbPacket, Optional bClear As Boolean = False)
             If xPacket Is Nothing OrElse Not xPacket.Valid Then Exit Sub
-            If bClear Then m_Element.RemoveAll()
+            If bClear AndAlso Valid Then m_Element.RemoveAll()
             For Each oChild As dbPacket In xPacket.SubPackets()
                 If oChild.m_Element.SelectSingleNode("*") Is Nothing Then
                     Value(oChild.Name) = oChild.m_Element.InnerText
