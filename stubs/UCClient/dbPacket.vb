@@ -110,7 +110,7 @@ Namespace UCClient
             Set(value As Object)
                 Dim sValue As String
                 If TypeOf value Is Date Then
-                    sValue = CDate(value).ToString("yyyy-MM-dd HH:mm:ss")
+                    sValue = CDate(value).ToString("yyyy-MM-dd HH:mm:ss.fff")
                 ElseIf TypeOf value Is dbPacket Then
                     sValue = CType(value, dbPacket).InnerText
                 Else
