@@ -113,7 +113,11 @@ Public Class Pbx
     Private ReadOnly m_Sipp As Process
 
     Public Sub New()
-        m_Sipp = Sipp("pbx.xml", "-p " & Port & " -key pass secret -key mediaport " & MediaPort)
+        Me.New(Port, "PBX")
+    End Sub
+
+    Friend Sub New(iPort As Integer, sServer As String)
+        m_Sipp = Sipp("pbx.xml", "-p " & iPort & " -key pass secret -key mediaport " & MediaPort & " -key server """ & sServer & """")
         Thread.Sleep(500)
     End Sub
 

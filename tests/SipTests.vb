@@ -109,6 +109,37 @@ Public Class SipTests
     End Sub
 
     <Fact>
+    Public Sub AnswerHoldsTheConnectedCall()
+        Dim h As Host = Registered()
+        Dim n As Integer = h.Events.Count
+        h.Device.MakeCall("201")
+        Dim sFirst As String = h.WaitForCall("CONNECTED", 5, n).Id
+        Using p As Process = Caller()
+            Dim sSecond As String = h.WaitForCall("RINGING", 5, n).Id
+            Assert.True(h.Device.Answer(sSecond).Success)
+            Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "HELD", 5, n))
+            Assert.NotNull(h.WaitFor(Function(e) e.Id = sSecond AndAlso e.Value("State") = "CONNECTED", 5, n))
+            Assert.NotNull(h.WaitForCleared(8, n))
+        End Using
+        h.Device.Hangup(sFirst)
+    End Sub
+
+    <Fact>
+    Public Sub ManagedBlindTransfer()
+        ' A Samsung SCM server: a blind transfer becomes a consult call completed a second later.
+        Using oSamsung As New Pbx(5075, "SAMSUNG SCM")
+            Dim h As Host = Registered("Proxy=127.0.0.1:5075")
+            Dim n As Integer = h.Events.Count
+            h.Device.MakeCall("201")
+            Dim sFirst As String = h.WaitForCall("CONNECTED", 5, n).Id
+            Assert.True(h.Device.TransferBlind(sFirst, "204").Success)
+            Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "HELDXFER", 5, n))
+            Thread.Sleep(3000)
+            Assert.Matches("Refer-To: <sip:204@127.0.0.1\?Replaces=", SipLog())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub IncomingCallerForms()
         Dim h As Host = Registered()
         Dim n As Integer = h.Events.Count
