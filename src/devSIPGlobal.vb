@@ -14,7 +14,12 @@ Public Module devSIPGlobal
         Return gTranslate.Translate(sText, bAccelerator, sP1, sP2)
     End Function
 
+    Private ReadOnly m_SipLogLock As New Object
+
+    ''' <summary>Adds a line, and a SIP message, to gSipLog; the engine's threads call it at once.</summary>
     Public Sub AddSipLog(ByVal sText As String, Optional ByVal sMessage As String = "")
-        gSipLog &= Format(Now(), "HH:mm:ss.fff") & " " & sText & If(Len(sMessage) > 0, vbCrLf & sMessage, "") & vbCrLf
+        SyncLock m_SipLogLock
+            gSipLog &= Format(Now(), "HH:mm:ss.fff") & " " & sText & If(Len(sMessage) > 0, vbCrLf & sMessage, "") & vbCrLf
+        End SyncLock
     End Sub
 End Module

@@ -3,6 +3,7 @@
 Imports Mono.Data.Sqlite
 
 Public Class DataTests
+    Inherits DeviceTest
 
     <Fact>
     Public Sub CallHistoryIsListedNewestFirstByPage()

@@ -1,5 +1,6 @@
 ' The device's own jobs: licence, configuration, properties, local contacts, contact forms, peers.
 Public Class DeviceTests
+    Inherits DeviceTest
 
     <Fact>
     Public Sub LoadWithoutLicenceFails()

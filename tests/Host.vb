@@ -8,11 +8,15 @@ Public Class Host
 
     Public ReadOnly Device As devSip.Device
     Public ReadOnly Events As New List(Of dbPacket)
+    Private Shared ReadOnly m_Hosts As New List(Of Host)
 
     Shared Sub New()
         ' Contacts.dat and the call history go to a folder of the tests' own.
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Home, "config"))
         Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Home, "data"))
+        ' Each loaded device keeps pool threads waiting (its keep-alive timer, its registration
+        ' check): without spare threads the later devices' work would queue behind them.
+        ThreadPool.SetMinThreads(200, 200)
         ' Loaded devices keep reloading themselves on pool threads, which Mono's shutdown waits
         ' for: once the runner is done, the process ends with the runner's exit code.
         AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() _exit(Environment.ExitCode)
@@ -45,6 +49,15 @@ Public Class Host
         Device.SetProperty("Session", New Session)
         Device.SetProperty("Audio", xSettings.SubPacket("Audio").Clone(""))
         Device.Initialize(xSettings.SubPacket("Configuration").Clone(""))
+        m_Hosts.Add(Me)
+    End Sub
+
+    ''' <summary>Unloads, in the background, the devices created so far, as the host does on exit.</summary>
+    Public Shared Sub UnloadAll()
+        For Each h As Host In m_Hosts
+            ThreadPool.QueueUserWorkItem(Sub() h.Device.Unload())
+        Next
+        m_Hosts.Clear()
     End Sub
 
     ''' <summary>The first event (after iFrom) that fits, waiting up to iSeconds; Nothing if none.</summary>
@@ -103,6 +116,15 @@ Public Class Host
             Return sOut
         End Using
     End Function
+End Class
+
+''' <summary>The base of the test classes: after each test its devices are unloaded.</summary>
+Public MustInherit Class DeviceTest
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Host.UnloadAll()
+    End Sub
 End Class
 
 ''' <summary>The PBX stand-in: sipp playing stubs/pbx/pbx.xml on 127.0.0.1:5070.</summary>

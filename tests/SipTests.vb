@@ -4,6 +4,7 @@ Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
 
 Public Class SipTests
+    Inherits DeviceTest
     Implements IClassFixture(Of Pbx)
 
     ''' <summary>A device loaded and registered with the PBX stand-in.</summary>
@@ -92,17 +93,17 @@ Public Class SipTests
         Dim h As Host = Registered()
         Dim n As Integer = h.Events.Count
         Using p As Process = Caller()
-            Dim xRinging As dbPacket = h.WaitForCall("RINGING", 5, n)
+            Dim xRinging As dbPacket = h.WaitForCall("RINGING", 10, n)
             Assert.Equal("201", xRinging.Value("Call\CallerContact\Tel"))
             Assert.Equal("Ann Lee", xRinging.Value("Call\CallerContact\Name"))
             Assert.Equal(xRinging.Id, h.Device.RingingConnectionId)
             Assert.True(h.Device.Answer(xRinging.Id).Success)
-            Assert.NotNull(h.WaitForCall("CONNECTED", 5, n))
+            Assert.NotNull(h.WaitForCall("CONNECTED", 10, n))
             Assert.Equal(xRinging.Id, h.Device.ConnectedConnectionId)
-            Assert.NotNull(h.WaitForCleared(8, n))
-            Assert.NotNull(h.WaitForState("ONHOOK", 5, n))
+            Assert.NotNull(h.WaitForCleared(15, n))
+            Assert.NotNull(h.WaitForState("ONHOOK", 10, n))
             ' Over 2 seconds: the call goes into the history.
-            Dim xDone As dbPacket = h.WaitFor(Function(e) e.Value("Event") = "CONNECTIONCOMPLETE", 5, n)
+            Dim xDone As dbPacket = h.WaitFor(Function(e) e.Value("Event") = "CONNECTIONCOMPLETE", 10, n)
             Assert.Equal("201", xDone.Value("CallHistory\CallerTel"))
             Assert.Equal("I", xDone.Value("Direction"))
         End Using

@@ -19,6 +19,7 @@ Public Class Web
 End Class
 
 Public Class WebTests
+    Inherits DeviceTest
     Implements IClassFixture(Of Web), IClassFixture(Of Pbx)
 
     Private Shared Function Loaded(sConfig As String, sBranding2 As String) As Host
