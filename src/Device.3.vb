@@ -88,8 +88,9 @@ DoneError:
     End Function
     Public Function GetCalls(ByVal Filter As dbPacket, ByVal iMaxRows As Integer, ByVal iPageNo As Integer) As dbResult Implements IDeviceTelephony.GetCalls
         On Error GoTo DoneError
-        ' When m_DevUc is set, the history comes from it instead of the local database.
-        If m_DevUc IsNot Nothing Then Return m_DevUc.GetCalls(Filter, iMaxRows, iPageNo)
+        ' When m_DevUc is set, the history comes from it instead of the local database, unless
+        ' Branding2 PbxCallHistory asks FirstGetCalls to fetch it through Feature("CallHistory").
+        If m_DevUc IsNot Nothing AndAlso Not (m_Branding2 IsNot Nothing AndAlso IsTrue(m_Branding2.GetInteger("PbxCallHistory", 0))) Then Return m_DevUc.GetCalls(Filter, iMaxRows, iPageNo)
         Return FirstGetCalls(Filter, iMaxRows, iPageNo)
 
 DoneError:

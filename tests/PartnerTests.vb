@@ -82,9 +82,13 @@ Public Class PartnerTests
         Assert.Equal(ValidationResult.EXTENSION, d.ValidateDestination("201", False))
         Assert.True(d.CacheStart("Contact").Success)
         Assert.True(d.CacheStop().Success)
-        ' The partner's call history.
+        ' The partner's call history; with PbxCallHistory through Feature("CallHistory"), marked.
         Dim xCall As dbPacket = d.GetCalls(Nothing, 10, 1).FirstEntity
         Assert.Equal("201", xCall.Value("CallHistory\CalledTel"))
+        Assert.False(xCall.HasValue("noshow"))
+        d.SetProperty("BRANDING2", New Branding(New dbPacket("Branding2", "Id=B2,PbxSip=UC,PbxCallHistory=1")))
+        xCall = d.GetCalls(Nothing, 10, 1).FirstEntity
+        Assert.Equal("201|1", xCall.Value("CallHistory\CalledTel") & "|" & xCall.Value("noshow"))
         Assert.Equal("Device=200", "Device=" & CType(d.GetProperty("LOCALINFORMATION"), dbPacket).Value("Device"))
         Assert.Equal("Yes", CType(d.GetProperty("FEATURES"), dbPacket).Value("CallHistory"))
         Dim xCaps As dbPacket = d.GetProperty("CAPABILITIES")
