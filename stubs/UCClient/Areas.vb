@@ -68,10 +68,7 @@ Namespace UCClient
             Dim sCountry As String = oHome.Value("Country\Code")
             Dim sInt As String = oHome.Value("Country\InternationalAccess")
             Dim sStd As String = oHome.Value("Country\StdAccess")
-            Dim sDigits As String = ""
-            For Each c As Char In If(sNumber, "")
-                If Char.IsDigit(c) Then sDigits &= c
-            Next
+            Dim sDigits As String = Digits(sNumber)
             Dim sFull As String
             If Left(Trim(sNumber), 1) = "+" Then
                 sFull = sDigits
@@ -97,12 +94,11 @@ Namespace UCClient
 
         ''' <summary>"+44 (0)20 7946-0000" gives "+442079460000": the "(0)" and all but digits go.</summary>
         Public Function FixInternational(sNumber As String) As String
-            Dim s As String = Replace(If(sNumber, ""), "(0)", "")
-            Dim sOut As String = "+"
-            For Each c As Char In s
-                If Char.IsDigit(c) Then sOut &= c
-            Next
-            Return sOut
+            Return "+" & Digits(Replace(If(sNumber, ""), "(0)", ""))
+        End Function
+
+        Private Function Digits(sNumber As String) As String
+            Return New String(If(sNumber, "").Where(AddressOf Char.IsDigit).ToArray())
         End Function
     End Module
 
