@@ -13,7 +13,7 @@ Public Class SipTests
     Private Shared Function Registered(Optional sConfig As String = "") As Host
         ' Each device its own extension, so that calls reach the right one.
         m_LastExtension += 1
-        Dim h As New Host(Host.Settings("Device=" & m_LastExtension & ",Username=" & m_LastExtension & If(Len(sConfig) > 0, "," & sConfig, "")))
+        Dim h As New Host(Host.Settings("Id=Sip" & m_LastExtension & ",Device=" & m_LastExtension & ",Username=" & m_LastExtension & If(Len(sConfig) > 0, "," & sConfig, "")))
         Assert.True(h.Device.Load().Success)
         Assert.NotNull(h.WaitForState("ONHOOK"))
         Return h
@@ -21,6 +21,16 @@ Public Class SipTests
 
     Private Shared Function SipLog() As String
         Return devSip.devSIPGlobal.gSipLog
+    End Function
+
+    ''' <summary>Whether the SIP log comes to match sPattern within iSeconds.</summary>
+    Private Shared Function LogMatches(sPattern As String, Optional iSeconds As Integer = 8) As Boolean
+        Dim tEnd As Date = Now.AddSeconds(iSeconds)
+        Do Until Regex.IsMatch(SipLog(), sPattern)
+            If Now > tEnd Then Return False
+            Thread.Sleep(100)
+        Loop
+        Return True
     End Function
 
     ''' <summary>Runs a scenario of stubs/pbx against the softphone's own SIP port.</summary>
@@ -98,10 +108,10 @@ Public Class SipTests
             Assert.Equal("Ann Lee", xRinging.Value("Call\CallerContact\Name"))
             Assert.Equal(xRinging.Id, h.Device.RingingConnectionId)
             Assert.True(h.Device.Answer(xRinging.Id).Success)
-            Assert.NotNull(h.WaitForCall("CONNECTED", 10, n))
+            Assert.True(h.WaitForCall("CONNECTED", 10, n) IsNot Nothing, "CONNECTED")
             Assert.Equal(xRinging.Id, h.Device.ConnectedConnectionId)
-            Assert.NotNull(h.WaitForCleared(15, n))
-            Assert.NotNull(h.WaitForState("ONHOOK", 10, n))
+            Assert.True(h.WaitForCleared(15, n) IsNot Nothing, "CLEARED")
+            Assert.True(h.WaitForState("ONHOOK", 10, n) IsNot Nothing, "ONHOOK")
             ' Over 2 seconds: the call goes into the history.
             Dim xDone As dbPacket = h.WaitFor(Function(e) e.Value("Event") = "CONNECTIONCOMPLETE", 10, n)
             Assert.Equal("201", xDone.Value("CallHistory\CallerTel"))
@@ -135,8 +145,7 @@ Public Class SipTests
             Dim sFirst As String = h.WaitForCall("CONNECTED", 5, n).Id
             Assert.True(h.Device.TransferBlind(sFirst, "204").Success)
             Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "HELDXFER", 5, n))
-            Thread.Sleep(3000)
-            Assert.Matches("Refer-To: <sip:204@127.0.0.1\?Replaces=", SipLog())
+            Assert.True(LogMatches("Refer-To: <sip:204@127.0.0.1\?Replaces="))
         End Using
     End Sub
 
@@ -228,8 +237,7 @@ Public Class SipTests
         d.SetupConference(sFirst, "202")
         Dim sConsult As String = h.WaitFor(Function(e) e.Id <> sFirst AndAlso e.Value("State") = "CONNECTED", 5, n).Id
         Assert.True(d.ConnectionCommand("Complete(,ConnectionId=" & sConsult & ",HeldConnectionId=" & sFirst & ")", "").Pending)
-        Thread.Sleep(500)
-        Assert.Matches("Refer-To: <sip:202@127.0.0.1\?Replaces=", SipLog())
+        Assert.True(LogMatches("Refer-To: <sip:202@127.0.0.1\?Replaces="))
         ' While the consult call still rings: TRANSFERING, then the REFER once it answers.
         d.Hangup(sConsult)
         n = h.Events.Count
@@ -237,8 +245,7 @@ Public Class SipTests
         sConsult = h.WaitFor(Function(e) e.Id <> sFirst AndAlso e.Value("State") = "DIALING", 5, n).Id
         Assert.True(d.TransferComplete(sFirst, sConsult).Success)
         Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "TRANSFERING", 5, n))
-        Thread.Sleep(2000)
-        Assert.Matches("Refer-To: <sip:203@127.0.0.1\?Replaces=", SipLog())
+        Assert.True(LogMatches("Refer-To: <sip:203@127.0.0.1\?Replaces="))
         ' Blind.
         Assert.True(d.TransferBlind(sFirst, "301").Success)
         Assert.Contains("Refer-To: <sip:301@127.0.0.1>", SipLog())
