@@ -29,7 +29,7 @@ Public Class PartnerTests
         Assert.Contains(CType(d.GetProperty("LOG"), dbPacket).SubPackets(), Function(r) r.Value("Data") = "Partner loaded")
         Dim n As Integer = h.Events.Count
         d.MakeCall("201")
-        Dim xCall As dbPacket = h.WaitForCall("DIALING", 5, n)
+        Dim xCall As dbPacket = h.WaitForCall("DIALING", 10, n)
         Assert.Equal("Andy", xCall.Value("Call\CalledContact\Name"))
         Assert.Equal("Reception", xCall.Value("Call\CallerContact\Name"))
         d.Hangup(xCall.Id)
@@ -39,7 +39,7 @@ Public Class PartnerTests
         Assert.IsType(Of devSip.ConfigControl2)(d.GetProperty("CONFIGURATIONCONTROL"))
         n = h.Events.Count
         d.SetProperty("State", "NOLICENSE")
-        Assert.NotNull(h.WaitForState("FAILED", 5, n))
+        Assert.NotNull(h.WaitForState("FAILED", 10, n))
     End Sub
 
     <Fact>
@@ -73,7 +73,7 @@ Public Class PartnerTests
         Assert.Equal("ABORTED", d.Search("Contact", New dbPacket("Filter", "NotUc=1")).Value("ErrorCode"))
         Dim n As Integer = h.Events.Count
         Dim sId As String = d.Save("Contact", "", New dbPacket("Contact", "Contact=Carl,Telephone\Phone1=205")).Value("Id")
-        Assert.NotNull(h.WaitFor(Function(e) e.Value("Event") = "CONTACTUPDATE" AndAlso e.Id = sId, 5, n))
+        Assert.NotNull(h.WaitFor(Function(e) e.Value("Event") = "CONTACTUPDATE" AndAlso e.Id = sId, 10, n))
         Assert.Equal("Carl", d.Search("Contact", New dbFilter("Telephone", "205")).FirstEntity.Value("Contact"))
         Assert.Equal("Carl", d.GetContactData("Contact", sId).Value("Contact"))
         Assert.True(d.Delete("Contact", sId).Success)

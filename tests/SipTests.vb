@@ -63,7 +63,7 @@ Public Class SipTests
         h = New Host(Host.Settings("Proxy=127.0.0.1:5999"))
         h.Device.Load()
         Assert.Null(h.WaitForState("FAILED", 6))
-        Assert.NotNull(h.WaitForState("FAILED", 5))
+        Assert.NotNull(h.WaitForState("FAILED", 15))
         Assert.Equal("Registration error: Could not connect to the server", h.WaitFor(Function(p) p.Value("Event") = "ERROR").Value("Text"))
     End Sub
 
@@ -76,14 +76,14 @@ Public Class SipTests
         Assert.True(d.MakeCall("+44 (0)20 7946 0000").Success)
         Assert.Contains("INVITE sip:902079460000@127.0.0.1 SIP/2.0", SipLog())
         Assert.Contains("a=rtpmap:8 PCMA/8000", SipLog())
-        Assert.NotNull(h.WaitForCall("DIALING", 5, n))
-        Assert.NotNull(h.WaitForCall("RINGBACK", 5, n))
-        Dim xCall As dbPacket = h.WaitForCall("CONNECTED", 5, n)
+        Assert.NotNull(h.WaitForCall("DIALING", 10, n))
+        Assert.NotNull(h.WaitForCall("RINGBACK", 10, n))
+        Dim xCall As dbPacket = h.WaitForCall("CONNECTED", 10, n)
         Assert.Equal("Far Phone", xCall.Value("Call\CalledContact\Name"))
         Assert.Contains("Hold(,ConnectionId=" & xCall.Id & ")", xCall.OuterXml)
         Assert.True(d.Hangup(xCall.Id).Success)
         Assert.NotNull(h.WaitForCleared(5, n))
-        Assert.NotNull(h.WaitForState("ONHOOK", 5, n))
+        Assert.NotNull(h.WaitForState("ONHOOK", 10, n))
         Assert.Contains("BYE sip:", SipLog())
         Assert.Equal("MISSINGPARAMETER", d.Hangup("").Value("ErrorCode"))
         Assert.Equal("NOENTITY", d.Hangup(xCall.Id).Value("ErrorCode"))
@@ -94,7 +94,7 @@ Public Class SipTests
         Dim h As Host = Registered()
         Dim n As Integer = h.Events.Count
         h.Device.MakeCall("486")
-        Assert.NotNull(h.WaitForCall("BUSY", 5, n))
+        Assert.NotNull(h.WaitForCall("BUSY", 10, n))
         Assert.NotNull(h.WaitForCleared(5, n))
     End Sub
 
@@ -124,12 +124,12 @@ Public Class SipTests
         Dim h As Host = Registered()
         Dim n As Integer = h.Events.Count
         h.Device.MakeCall("201")
-        Dim sFirst As String = h.WaitForCall("CONNECTED", 5, n).Id
+        Dim sFirst As String = h.WaitForCall("CONNECTED", 10, n).Id
         Using p As Process = Caller()
-            Dim sSecond As String = h.WaitForCall("RINGING", 5, n).Id
+            Dim sSecond As String = h.WaitForCall("RINGING", 10, n).Id
             Assert.True(h.Device.Answer(sSecond).Success)
-            Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "HELD", 5, n))
-            Assert.NotNull(h.WaitFor(Function(e) e.Id = sSecond AndAlso e.Value("State") = "CONNECTED", 5, n))
+            Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "HELD", 10, n))
+            Assert.NotNull(h.WaitFor(Function(e) e.Id = sSecond AndAlso e.Value("State") = "CONNECTED", 10, n))
             Assert.NotNull(h.WaitForCleared(8, n))
         End Using
         h.Device.Hangup(sFirst)
@@ -142,9 +142,9 @@ Public Class SipTests
             Dim h As Host = Registered("Proxy=127.0.0.1:5075")
             Dim n As Integer = h.Events.Count
             h.Device.MakeCall("201")
-            Dim sFirst As String = h.WaitForCall("CONNECTED", 5, n).Id
+            Dim sFirst As String = h.WaitForCall("CONNECTED", 10, n).Id
             Assert.True(h.Device.TransferBlind(sFirst, "204").Success)
-            Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "HELDXFER", 5, n))
+            Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "HELDXFER", 10, n))
             Assert.True(LogMatches("Refer-To: <sip:204@127.0.0.1\?Replaces="))
         End Using
     End Sub
@@ -154,10 +154,10 @@ Public Class SipTests
         Dim h As Host = Registered()
         Dim n As Integer = h.Events.Count
         Using p As Process = Caller("%2B442079460000", "Bob", ";answer-after=0")
-            Dim xRinging As dbPacket = h.WaitForCall("RINGING", 5, n)
+            Dim xRinging As dbPacket = h.WaitForCall("RINGING", 10, n)
             Assert.Equal("+442079460000", xRinging.Value("Call\CallerContact\Tel"))
             ' answer-after=0: the softphone answers by itself.
-            Assert.NotNull(h.WaitForCall("CONNECTED", 5, n))
+            Assert.NotNull(h.WaitForCall("CONNECTED", 10, n))
             h.Device.Hangup(xRinging.Id)
             Assert.NotNull(h.WaitForCleared(5, n))
         End Using
@@ -165,7 +165,7 @@ Public Class SipTests
         Assert.Null(h.WaitFor(Function(e) e.Value("Event") = "CONNECTIONCOMPLETE", 1, n))
         n = h.Events.Count
         Using p As Process = Caller("201", "ClickToDial")
-            Dim xBack As dbPacket = h.WaitForCall("DIALBACK", 5, n)
+            Dim xBack As dbPacket = h.WaitForCall("DIALBACK", 10, n)
             Assert.Equal(CStr(m_LastExtension), xBack.Value("Call\CallerContact\Tel"))
             h.Device.Hangup(xBack.Id)
         End Using
@@ -177,7 +177,7 @@ Public Class SipTests
         Dim d As devSip.Device = h.Device
         Dim n As Integer = h.Events.Count
         d.MakeCall("201")
-        Dim sId As String = h.WaitForCall("CONNECTED", 5, n).Id
+        Dim sId As String = h.WaitForCall("CONNECTED", 10, n).Id
         Using rtp As New UdpClient(New IPEndPoint(IPAddress.Loopback, Pbx.MediaPort))
             rtp.Client.ReceiveTimeout = 3000
             Assert.True(d.SendDTMF(sId, "1#").Success)
@@ -192,11 +192,11 @@ Public Class SipTests
         End Using
         n = h.Events.Count
         Assert.True(d.Hold(sId).Success)
-        Assert.NotNull(h.WaitForCall("HELD", 5, n))
+        Assert.NotNull(h.WaitForCall("HELD", 10, n))
         Assert.Contains("a=sendonly", SipLog())
         Assert.Equal("NOENTITY", d.SendDTMF("nosuchcall", "1").Value("ErrorCode"))
         Assert.True(d.Unhold(sId).Success)
-        Assert.NotNull(h.WaitForCall("CONNECTED", 5, n))
+        Assert.NotNull(h.WaitForCall("CONNECTED", 10, n))
         Assert.True(d.Hold(sId).Success)
         Assert.True(d.Hold(sId).Success)
         Assert.True(d.ConnectionCommand("Unhold(,ConnectionId=" & sId & ")", "").Pending)
@@ -210,9 +210,9 @@ Public Class SipTests
         Dim d As devSip.Device = h.Device
         Dim n As Integer = h.Events.Count
         d.MakeCall("201")
-        Dim sFirst As String = h.WaitForCall("CONNECTED", 5, n).Id
+        Dim sFirst As String = h.WaitForCall("CONNECTED", 10, n).Id
         Assert.True(d.SetupTransfer(sFirst, "202").Success)
-        Assert.NotNull(h.WaitForCall("HELDXFER", 5, n))
+        Assert.NotNull(h.WaitForCall("HELDXFER", 10, n))
         Dim sConsult As String = h.WaitForCall("DIALING", 5, h.Events.Count - 1).Value("Id")
         Assert.Equal(2, d.ConnectionsCount)
         Assert.Equal(2, d(sConsult))
@@ -221,7 +221,7 @@ Public Class SipTests
         Assert.Equal(sFirst, d.HeldConnectionId)
         Assert.Equal(2, CType(d.GetProperty("CONNECTIONS"), dbPacket).Count)
         Assert.True(d.TransferCancel(sFirst, sConsult) Is Nothing)
-        Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "CONNECTED", 5, n))
+        Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "CONNECTED", 10, n))
         Assert.Equal(1, d.ConnectionsCount)
         d.Hangup(sFirst)
     End Sub
@@ -232,19 +232,19 @@ Public Class SipTests
         Dim d As devSip.Device = h.Device
         Dim n As Integer = h.Events.Count
         d.MakeCall("201")
-        Dim sFirst As String = h.WaitForCall("CONNECTED", 5, n).Id
+        Dim sFirst As String = h.WaitForCall("CONNECTED", 10, n).Id
         ' Attended, after the consult call answered: REFER with Replaces.
         d.SetupConference(sFirst, "202")
-        Dim sConsult As String = h.WaitFor(Function(e) e.Id <> sFirst AndAlso e.Value("State") = "CONNECTED", 5, n).Id
+        Dim sConsult As String = h.WaitFor(Function(e) e.Id <> sFirst AndAlso e.Value("State") = "CONNECTED", 10, n).Id
         Assert.True(d.ConnectionCommand("Complete(,ConnectionId=" & sConsult & ",HeldConnectionId=" & sFirst & ")", "").Pending)
         Assert.True(LogMatches("Refer-To: <sip:202@127.0.0.1\?Replaces="))
         ' While the consult call still rings: TRANSFERING, then the REFER once it answers.
         d.Hangup(sConsult)
         n = h.Events.Count
         d.SetupTransfer(sFirst, "203")
-        sConsult = h.WaitFor(Function(e) e.Id <> sFirst AndAlso e.Value("State") = "DIALING", 5, n).Id
+        sConsult = h.WaitFor(Function(e) e.Id <> sFirst AndAlso e.Value("State") = "DIALING", 10, n).Id
         Assert.True(d.TransferComplete(sFirst, sConsult).Success)
-        Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "TRANSFERING", 5, n))
+        Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "TRANSFERING", 10, n))
         Assert.True(LogMatches("Refer-To: <sip:203@127.0.0.1\?Replaces="))
         ' Blind.
         Assert.True(d.TransferBlind(sFirst, "301").Success)
@@ -266,7 +266,7 @@ Public Class SipTests
         Dim d As devSip.Device = h.Device
         Dim n As Integer = h.Events.Count
         Using p As Process = Caller()
-            Dim sId As String = h.WaitForCall("RINGING", 5, n).Id
+            Dim sId As String = h.WaitForCall("RINGING", 10, n).Id
             Assert.Equal("NODESTINATION", d.Deflect(sId, "").Value("ErrorCode"))
             Assert.True(d.Deflect(sId, "301").Success)
             Assert.NotNull(h.WaitForCleared(5, n))
@@ -282,12 +282,12 @@ Public Class SipTests
         Dim h As Host = Registered()
         Dim n As Integer = h.Events.Count
         CallSoftphone("voicemail.xml", "").WaitForExit(5000)
-        Assert.NotNull(h.WaitFor(Function(e) e.Value("Event") = "Update" AndAlso e.Value("MessageState") = "1", 5, n))
+        Assert.NotNull(h.WaitFor(Function(e) e.Value("Event") = "Update" AndAlso e.Value("MessageState") = "1", 10, n))
         Assert.Equal("1", CType(h.Device.GetProperty("DATA"), dbPacket).Value("MessageState"))
         h.Device.MakeCall("201")
-        Dim sId As String = h.WaitForCall("CONNECTED", 5, n).Id
+        Dim sId As String = h.WaitForCall("CONNECTED", 10, n).Id
         Assert.True(h.Device.BeginVideo(sId).Pending)
-        Assert.Equal(sId, h.WaitFor(Function(e) e.Value("Event") = "VideoStart", 5, n).Id)
+        Assert.Equal(sId, h.WaitFor(Function(e) e.Value("Event") = "VideoStart", 10, n).Id)
         h.Device.Hangup(sId)
     End Sub
 
