@@ -9,6 +9,7 @@ Public Class Host
     Public ReadOnly Device As devSip.Device
     Public ReadOnly Events As New List(Of dbPacket)
     Private Shared ReadOnly m_Hosts As New List(Of Host)
+    Private Shared m_Pbx As Pbx
 
     Shared Sub New()
         ' Contacts.dat and the call history go to a folder of the tests' own.
@@ -19,7 +20,13 @@ Public Class Host
         ThreadPool.SetMinThreads(200, 200)
         ' Loaded devices keep reloading themselves on pool threads, which Mono's shutdown waits
         ' for: once the runner is done, the process ends with the runner's exit code.
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() _exit(Environment.ExitCode)
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub()
+                                                            m_Pbx.Dispose()
+                                                            _exit(Environment.ExitCode)
+                                                        End Sub
+        ' One PBX stand-in for the whole run: every loaded device registers, and a registered
+        ' device does not keep reloading itself.
+        m_Pbx = New Pbx()
     End Sub
 
     <Runtime.InteropServices.DllImport("libc")>
@@ -127,7 +134,7 @@ Public MustInherit Class DeviceTest
     End Sub
 End Class
 
-''' <summary>The PBX stand-in: sipp playing stubs/pbx/pbx.xml on 127.0.0.1:5070.</summary>
+''' <summary>The PBX stand-in: sipp playing stubs/pbx/pbx.xml, on 127.0.0.1:5070 for the whole run.</summary>
 Public Class Pbx
     Implements IDisposable
     Public Const Port As Integer = 5070
@@ -140,7 +147,16 @@ Public Class Pbx
 
     Friend Sub New(iPort As Integer, sServer As String)
         m_Sipp = Sipp("pbx.xml", "-p " & iPort & " -key pass secret -key mediaport " & MediaPort & " -key server """ & sServer & """")
-        Thread.Sleep(500)
+        ' Ready once the port is taken.
+        For i As Integer = 1 To 50
+            Try
+                Using New Net.Sockets.UdpClient(New Net.IPEndPoint(Net.IPAddress.Loopback, iPort))
+                End Using
+            Catch ex As Net.Sockets.SocketException
+                Exit For
+            End Try
+            Thread.Sleep(100)
+        Next
     End Sub
 
     ''' <summary>Starts sipp with a scenario of stubs/pbx on 127.0.0.1.</summary>

@@ -1,7 +1,6 @@
 ' Partner-device mode (Branding2 PbxSip): the devUC stand-in beside the PBX stand-in.
 Public Class PartnerTests
     Inherits DeviceTest
-    Implements IClassFixture(Of Pbx)
 
     Private Const Peers As String = "Peers\Peer\Id=Device:201,Peers\Peer\ShortName=201,Peers\Peer\Name=Andy"
 

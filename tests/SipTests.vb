@@ -5,7 +5,6 @@ Imports System.Text.RegularExpressions
 
 Public Class SipTests
     Inherits DeviceTest
-    Implements IClassFixture(Of Pbx)
 
     ''' <summary>A device loaded and registered with the PBX stand-in.</summary>
     Private Shared m_LastExtension As Integer = 210
@@ -36,7 +35,7 @@ Public Class SipTests
     ''' <summary>Runs a scenario of stubs/pbx against the softphone's own SIP port.</summary>
     Private Shared Function CallSoftphone(sScenario As String, sArgs As String) As Process
         Dim sPort As String = Regex.Matches(SipLog(), "Contact: <sip:" & m_LastExtension & "@127\.0\.0\.1:(\d+)>").Cast(Of Match)().Last().Groups(1).Value
-        Return Pbx.Sipp(sScenario, "-p 0 -m 1 -s " & m_LastExtension & " " & sArgs & " 127.0.0.1:" & sPort)
+        Return Pbx.Sipp(sScenario, "-p 0 -m 1 -timeout 20s -s " & m_LastExtension & " " & sArgs & " 127.0.0.1:" & sPort)
     End Function
 
     Private Shared Function Caller(Optional sCaller As String = "201", Optional sName As String = "Ann Lee", Optional sCallInfo As String = ";purpose=info") As Process

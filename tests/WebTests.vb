@@ -20,7 +20,7 @@ End Class
 
 Public Class WebTests
     Inherits DeviceTest
-    Implements IClassFixture(Of Web), IClassFixture(Of Pbx)
+    Implements IClassFixture(Of Web)
 
     Private Shared Function Loaded(sConfig As String, sBranding2 As String) As Host
         Dim h As New Host(Host.Settings(sConfig, "Id=B2," & sBranding2))
