@@ -28,7 +28,8 @@ Public Class PartnerTests
         Assert.Contains(CType(d.GetProperty("LOG"), dbPacket).SubPackets(), Function(r) r.Value("Data") = "Partner loaded")
         Dim n As Integer = h.Events.Count
         d.MakeCall("201")
-        Dim xCall As dbPacket = h.WaitForCall("DIALING", 10, n)
+        ' The engine's 100 Trying may post DIALING before MakeCall posts the number.
+        Dim xCall As dbPacket = h.WaitFor(Function(e) e.Value("Call\CalledContact\Tel") = "201", 10, n)
         Assert.Equal("Andy", xCall.Value("Call\CalledContact\Name"))
         Assert.Equal("Reception", xCall.Value("Call\CallerContact\Name"))
         d.Hangup(xCall.Id)

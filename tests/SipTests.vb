@@ -212,7 +212,7 @@ Public Class SipTests
         Dim sFirst As String = h.WaitForCall("CONNECTED", 10, n).Id
         Assert.True(d.SetupTransfer(sFirst, "202").Success)
         Assert.NotNull(h.WaitForCall("HELDXFER", 10, n))
-        Dim sConsult As String = h.WaitForCall("DIALING", 5, h.Events.Count - 1).Value("Id")
+        Dim sConsult As String = h.WaitFor(Function(e) e.Id <> sFirst AndAlso e.Value("State") = "DIALING", 10, n).Id
         Assert.Equal(2, d.ConnectionsCount)
         Assert.Equal(2, d(sConsult))
         Assert.Equal(sFirst, d.GetConnection(1).Id)

@@ -767,7 +767,13 @@ Namespace PortSIP
             Dim sb As New StringBuilder(sRaw)
             Select Case m.Method
                 Case "INVITE"
-                    If s IsNot Nothing Then
+                    If s IsNot Nothing AndAlso s.Incoming AndAlso m.CSeqNo = s.Invite.CSeqNo Then
+                        ' The caller sent its INVITE again: it hears the last answer again.
+                        Dim r As SipMessage = Response(s.Invite, If(s.State = "RINGING", 180, 200), If(s.State = "RINGING", "Ringing", "OK"), s.LocalTag)
+                        If s.State <> "RINGING" Then AddSdp(r, "sendrecv")
+                        If s.State <> "CLOSED" Then Send(r, s.Id)
+                        Exit Sub
+                    ElseIf s IsNot Nothing Then
                         ' A re-INVITE of a call in progress.
                         Dim sCodecs As String = ReadSdp(s, m)
                         Dim r As SipMessage = Response(m, 200, "OK")
