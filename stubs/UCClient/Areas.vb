@@ -40,12 +40,15 @@ Namespace UCClient
             Return oLoc
         End Function
 
+        ''' <summary>Devices add locations from several threads: each goes in whole, once.</summary>
         Public Sub AddLocation(lAreaId As Long)
-            ReadAreas()
-            If gLocations.HasSubPacket("Loc" & lAreaId) Then Exit Sub
-            Dim oArea As dbPacket = m_Areas.Find(Function(a) Val(a.Id) = lAreaId)
-            Dim oCountry As dbPacket = If(oArea Is Nothing, Nothing, m_Countries.Find(Function(c) c.Id = oArea.Value("CountryId")))
-            gLocations.SubPacket("Loc" & lAreaId) = Location(oCountry, oArea)
+            SyncLock gLocations
+                ReadAreas()
+                If gLocations.HasSubPacket("Loc" & lAreaId) Then Exit Sub
+                Dim oArea As dbPacket = m_Areas.Find(Function(a) Val(a.Id) = lAreaId)
+                Dim oCountry As dbPacket = If(oArea Is Nothing, Nothing, m_Countries.Find(Function(c) c.Id = oArea.Value("CountryId")))
+                gLocations.Append(Location(oCountry, oArea).Clone("Loc" & lAreaId))
+            End SyncLock
         End Sub
 
         ''' <summary>The packet with the longest Code that starts sNumber, or Nothing.</summary>
@@ -64,7 +67,10 @@ Namespace UCClient
         ''' </summary>
         Public Function GetLocation(sNumber As String, lLocationId As Long, Optional bFormat As Boolean = True) As dbPacket
             AddLocation(lLocationId)
-            Dim oHome As dbPacket = gLocations.SubPacket("Loc" & lLocationId)
+            Dim oHome As dbPacket
+            SyncLock gLocations
+                oHome = gLocations.SubPacket("Loc" & lLocationId).Clone("")
+            End SyncLock
             Dim sCountry As String = oHome.Value("Country\Code")
             Dim sInt As String = oHome.Value("Country\InternationalAccess")
             Dim sStd As String = oHome.Value("Country\StdAccess")
