@@ -438,13 +438,7 @@ Namespace PortSIP
             If iErr <> 0 Then Return iErr
             Select Case s.State
                 Case "CALLING", "EARLY"
-                    Dim c As New SipMessage With {.StartLine = "CANCEL " & s.Invite.RequestUri & " SIP/2.0"}
-                    For Each sName As String In {"Via", "From", "To", "Call-ID"}
-                        c.SetHeader(sName, s.Invite.Header(sName))
-                    Next
-                    c.SetHeader("CSeq", s.Invite.CSeqNo & " CANCEL")
-                    c.SetHeader("Max-Forwards", "70")
-                    Send(c, s.Id)
+                    Send(InInviteTransaction(s, "CANCEL", s.Invite.CSeqNo, s.Invite.Header("To")), s.Id)
                 Case "RINGING"
                     Send(Response(s.Invite, 486, "Busy Here", s.LocalTag), s.Id)
                 Case Else
@@ -588,6 +582,18 @@ Namespace PortSIP
             Return m
         End Function
 
+        ''' <summary>A CANCEL, or the ACK of a failure, in the INVITE's own transaction (its Via).</summary>
+        Private Function InInviteTransaction(s As SipSession, sMethod As String, iCSeq As Integer, sTo As String) As SipMessage
+            Dim m As New SipMessage With {.StartLine = sMethod & " " & s.Invite.RequestUri & " SIP/2.0"}
+            For Each sName As String In {"Via", "From", "Call-ID"}
+                m.SetHeader(sName, s.Invite.Header(sName))
+            Next
+            m.SetHeader("To", sTo)
+            m.SetHeader("CSeq", iCSeq & " " & sMethod)
+            m.SetHeader("Max-Forwards", "70")
+            Return m
+        End Function
+
         Private Function Response(req As SipMessage, iCode As Integer, sReason As String, Optional sToTag As String = "") As SipMessage
             Dim m As New SipMessage With {.StartLine = "SIP/2.0 " & iCode & " " & sReason}
             For Each h As String() In req.Headers
@@ -708,14 +714,7 @@ Namespace PortSIP
                 Case "INVITE"
                     If iCode >= 300 Then
                         ' The ACK of a final failure belongs to the INVITE's transaction.
-                        Dim ack As New SipMessage With {.StartLine = "ACK " & s.Invite.RequestUri & " SIP/2.0"}
-                        For Each sName As String In {"Via", "From", "Call-ID"}
-                            ack.SetHeader(sName, s.Invite.Header(sName))
-                        Next
-                        ack.SetHeader("To", m.Header("To"))
-                        ack.SetHeader("CSeq", m.CSeqNo & " ACK")
-                        ack.SetHeader("Max-Forwards", "70")
-                        Send(ack, s.Id)
+                        Send(InInviteTransaction(s, "ACK", m.CSeqNo, m.Header("To")), s.Id)
                     End If
                     If m.CSeqNo <> s.Invite.CSeqNo Then
                         ' The answer to a re-INVITE (hold or resume).
