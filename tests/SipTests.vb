@@ -139,12 +139,13 @@ Public Class SipTests
         ' A Samsung SCM server: a blind transfer becomes a consult call completed a second later.
         Using oSamsung As New Pbx(5075, "SAMSUNG SCM")
             Dim h As Host = Registered("Proxy=127.0.0.1:5075")
-            Dim n As Integer = h.Events.Count
-            h.Device.MakeCall("201")
-            Dim sFirst As String = h.WaitForCall("CONNECTED", 10, n).Id
+            Dim n As Integer
+            Dim sFirst As String = Connected(h, n)
             Assert.True(h.Device.TransferBlind(sFirst, "204").Success)
             Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "HELDXFER", 10, n))
+            Dim sConsult As String = h.WaitFor(Function(e) e.Id <> sFirst AndAlso e.Value("State") = "DIALING", 10, n).Id
             Assert.True(LogMatches("Refer-To: <sip:204@127.0.0.1\?Replaces="))
+            AssertTransferred(h, n, sFirst, sConsult)
         End Using
     End Sub
 
@@ -225,29 +226,46 @@ Public Class SipTests
         d.Hangup(sFirst)
     End Sub
 
+    ''' <summary>A new call from h to 201, once connected; n, the count of the events before it.</summary>
+    Private Shared Function Connected(h As Host, ByRef n As Integer) As String
+        n = h.Events.Count
+        h.Device.MakeCall("201")
+        Return h.WaitForCall("CONNECTED", 10, n).Id
+    End Function
+
+    ''' <summary>Asserts that the PBX ends each transferred call and the softphone goes on hook.</summary>
+    Private Shared Sub AssertTransferred(h As Host, iFrom As Integer, ParamArray sIds() As String)
+        For Each sId As String In sIds
+            Assert.True(h.WaitFor(Function(e) e.Id = sId AndAlso e.Value("Event") = "CONNECTIONREMOVE", 10, iFrom) IsNot Nothing, "CONNECTIONREMOVE " & sId)
+        Next
+        Assert.NotNull(h.WaitForState("ONHOOK", 10, iFrom))
+    End Sub
+
     <Fact>
     Public Sub Transfers()
         Dim h As Host = Registered()
         Dim d As devSip.Device = h.Device
-        Dim n As Integer = h.Events.Count
-        d.MakeCall("201")
-        Dim sFirst As String = h.WaitForCall("CONNECTED", 10, n).Id
+        Dim n As Integer
+        Dim sFirst As String = Connected(h, n)
         ' Attended, after the consult call answered: REFER with Replaces.
         d.SetupConference(sFirst, "202")
         Dim sConsult As String = h.WaitFor(Function(e) e.Id <> sFirst AndAlso e.Value("State") = "CONNECTED", 10, n).Id
         Assert.True(d.ConnectionCommand("Complete(,ConnectionId=" & sConsult & ",HeldConnectionId=" & sFirst & ")", "").Pending)
         Assert.True(LogMatches("Refer-To: <sip:202@127.0.0.1\?Replaces="))
+        AssertTransferred(h, n, sFirst, sConsult)
         ' While the consult call still rings: TRANSFERING, then the REFER once it answers.
-        d.Hangup(sConsult)
-        n = h.Events.Count
+        sFirst = Connected(h, n)
         d.SetupTransfer(sFirst, "203")
-        sConsult = h.WaitFor(Function(e) e.Id <> sFirst AndAlso e.Value("State") = "DIALING", 10, n).Id
+        sConsult = h.WaitFor(Function(e) e.Id <> sFirst AndAlso e.Value("State") = "RINGBACK", 10, n).Id
         Assert.True(d.TransferComplete(sFirst, sConsult).Success)
         Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "TRANSFERING", 10, n))
         Assert.True(LogMatches("Refer-To: <sip:203@127.0.0.1\?Replaces="))
+        AssertTransferred(h, n, sFirst, sConsult)
         ' Blind.
+        sFirst = Connected(h, n)
         Assert.True(d.TransferBlind(sFirst, "301").Success)
         Assert.Contains("Refer-To: <sip:301@127.0.0.1>", SipLog())
+        AssertTransferred(h, n, sFirst)
     End Sub
 
     <Fact>
