@@ -14,10 +14,10 @@ Public Class frmConfig
     Public Sub New()
         Dim pnlButtons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .AutoSize = True, .FlowDirection = FlowDirection.RightToLeft}
         pnlButtons.Controls.AddRange({Cancel, OK, cmbMode})
+        ClientSize = New Size(ConfigControl1.Width, ConfigControl1.Height + 40)
         ConfigControl1.Dock = DockStyle.Fill
         Controls.Add(ConfigControl1)
         Controls.Add(pnlButtons)
-        ClientSize = New Size(ConfigControl1.Width, ConfigControl1.Height + 40)
         AcceptButton = OK
         CancelButton = Cancel
         Text = QT("Configuration")

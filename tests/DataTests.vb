@@ -128,12 +128,17 @@ Public Class DataTests
     <Fact>
     Public Sub ConfigureDialogOkAndCancel()
         Dim h As New Host
-        Dim xConfig As New dbPacket("Configuration", "Id=C2,Server=old.example,Device=200")
+        Dim xConfig As New dbPacket("Configuration", "Id=C2,Server=old.example,Device=200,LocationCountryId=1,LocationAreaId=2")
+        Dim sHidden As String = "?"
         Host.WhenOpen("frmConfig", Sub(frm)
+                                       ' No field lies outside the dialog or behind its button row.
+                                       Dim ctl As devSip.ConfigControl = CType(frm, devSip.frmConfig).ConfigControl1
+                                       sHidden = String.Join(",", ctl.Controls.Cast(Of Control)().Where(Function(c) c.Visible AndAlso Not TypeOf c Is Label AndAlso Not ctl.ClientRectangle.Contains(c.Bounds)).Select(Function(c) c.Name))
                                        Host.Field(frm, "setDomain").Text = "new.example"
                                        CType(frm, devSip.frmConfig).OK.PerformClick()
                                    End Sub)
         Assert.Equal("new.example", h.Device.Configure(xConfig).Value("Server"))
+        Assert.Equal("", sHidden)
         Host.WhenOpen("frmConfig", Sub(frm) CType(frm, devSip.frmConfig).Cancel.PerformClick())
         Assert.Equal("old.example", h.Device.Configure(xConfig).Value("Server"))
     End Sub
