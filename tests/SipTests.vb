@@ -18,6 +18,13 @@ Public Class SipTests
         Return h
     End Function
 
+    ''' <summary>A new call from h to 201, once connected; n, the count of the events before it.</summary>
+    Private Shared Function Connected(h As Host, ByRef n As Integer) As String
+        n = h.Events.Count
+        h.Device.MakeCall("201")
+        Return h.WaitForCall("CONNECTED", 10, n).Id
+    End Function
+
     Private Shared Function SipLog() As String
         Return devSip.devSIPGlobal.gSipLog
     End Function
@@ -121,9 +128,8 @@ Public Class SipTests
     <Fact>
     Public Sub AnswerHoldsTheConnectedCall()
         Dim h As Host = Registered()
-        Dim n As Integer = h.Events.Count
-        h.Device.MakeCall("201")
-        Dim sFirst As String = h.WaitForCall("CONNECTED", 10, n).Id
+        Dim n As Integer
+        Dim sFirst As String = Connected(h, n)
         Using p As Process = Caller()
             Dim sSecond As String = h.WaitForCall("RINGING", 10, n).Id
             Assert.True(h.Device.Answer(sSecond).Success)
@@ -175,9 +181,8 @@ Public Class SipTests
     Public Sub HoldUnholdAndDtmf()
         Dim h As Host = Registered()
         Dim d As devSip.Device = h.Device
-        Dim n As Integer = h.Events.Count
-        d.MakeCall("201")
-        Dim sId As String = h.WaitForCall("CONNECTED", 10, n).Id
+        Dim n As Integer
+        Dim sId As String = Connected(h, n)
         Using rtp As New UdpClient(New IPEndPoint(IPAddress.Loopback, Pbx.MediaPort))
             rtp.Client.ReceiveTimeout = 3000
             Assert.True(d.SendDTMF(sId, "1#").Success)
@@ -208,9 +213,8 @@ Public Class SipTests
     Public Sub ConnectionsAreListed()
         Dim h As Host = Registered()
         Dim d As devSip.Device = h.Device
-        Dim n As Integer = h.Events.Count
-        d.MakeCall("201")
-        Dim sFirst As String = h.WaitForCall("CONNECTED", 10, n).Id
+        Dim n As Integer
+        Dim sFirst As String = Connected(h, n)
         Assert.True(d.SetupTransfer(sFirst, "202").Success)
         Assert.NotNull(h.WaitForCall("HELDXFER", 10, n))
         Dim sConsult As String = h.WaitFor(Function(e) e.Id <> sFirst AndAlso e.Value("State") = "DIALING", 10, n).Id
@@ -225,13 +229,6 @@ Public Class SipTests
         Assert.Equal(1, d.ConnectionsCount)
         d.Hangup(sFirst)
     End Sub
-
-    ''' <summary>A new call from h to 201, once connected; n, the count of the events before it.</summary>
-    Private Shared Function Connected(h As Host, ByRef n As Integer) As String
-        n = h.Events.Count
-        h.Device.MakeCall("201")
-        Return h.WaitForCall("CONNECTED", 10, n).Id
-    End Function
 
     ''' <summary>Asserts that the PBX ends each transferred call and the softphone goes on hook.</summary>
     Private Shared Sub AssertTransferred(h As Host, iFrom As Integer, ParamArray sIds() As String)
