@@ -11,7 +11,7 @@ Public Class DataTests
         If Directory.Exists(sFolder) Then Directory.Delete(sFolder, True)
         Dim h As New Host(Host.Settings("Id=History1"))
         Assert.Equal("NOSESSION", h.Device.GetCalls(Nothing, 10, 1).Value("ErrorCode"))
-        h.Device.Load()
+        h.Load()
         Dim sFile As String = Path.Combine(sFolder, "DeviceData.mdb")
         Assert.True(File.Exists(sFile))
         h.Device.Save("Contact", "", New dbPacket("Contact", "Contact=Ann Lee,Telephone\Phone1=201"))
@@ -47,7 +47,7 @@ Public Class DataTests
     <Fact>
     Public Sub CountriesAreasAndLocation()
         Dim h As New Host
-        h.Device.Load()
+        h.Load()
         Dim xCountries As dbPacket = h.Device.GetProperty("COUNTRIES")
         Assert.Equal({"39 - Italy", "7 - Russia", "44 - United Kingdom", "1 - United States"}, xCountries.SubPackets().Select(Function(p) CStr(p.Value("Name"))))
         Dim xAreas As dbPacket = h.Device.GetProperty("AREAS:1")
@@ -67,7 +67,7 @@ Public Class DataTests
     ''' <summary>Loads a device at a location and dials through ExternalNo.</summary>
     Private Shared Function Dialled(sLocation As String, ParamArray sNumbers() As String) As String()
         Dim h As New Host(Host.Settings(sLocation))
-        h.Device.Load()
+        h.Load()
         Return sNumbers.Select(Function(s) h.Device.ExternalNo(s)).ToArray()
     End Function
 
@@ -129,16 +129,19 @@ Public Class DataTests
     Public Sub ConfigureDialogOkAndCancel()
         Dim h As New Host
         Dim xConfig As New dbPacket("Configuration", "Id=C2,Server=old.example,Device=200,LocationCountryId=1,LocationAreaId=2")
-        Dim sHidden As String = "?"
+        Dim sHidden As String = "?", sSerial As String = "?"
         Host.WhenOpen("frmConfig", Sub(frm)
                                        ' No field lies outside the dialog or behind its button row.
                                        Dim ctl As devSip.ConfigControl = CType(frm, devSip.frmConfig).ConfigControl1
                                        sHidden = String.Join(",", ctl.Controls.Cast(Of Control)().Where(Function(c) c.Visible AndAlso Not TypeOf c Is Label AndAlso Not ctl.ClientRectangle.Contains(c.Bounds)).Select(Function(c) c.Name))
+                                       ' With no serial stored, a serial can be typed and Set.
+                                       sSerial = Host.Field(frm, "licSerial").Enabled & "|" & Host.Field(frm, "licSetRelease").Text
                                        Host.Field(frm, "setDomain").Text = "new.example"
                                        CType(frm, devSip.frmConfig).OK.PerformClick()
                                    End Sub)
         Assert.Equal("new.example", h.Device.Configure(xConfig).Value("Server"))
         Assert.Equal("", sHidden)
+        Assert.Equal("True|&Set", sSerial)
         Host.WhenOpen("frmConfig", Sub(frm) CType(frm, devSip.frmConfig).Cancel.PerformClick())
         Assert.Equal("old.example", h.Device.Configure(xConfig).Value("Server"))
     End Sub

@@ -99,7 +99,7 @@ Public Class DeviceTests
     Public Sub LocalContacts()
         Dim h As New Host
         Dim d As devSip.Device = h.Device
-        d.Load()
+        h.Load()
         Assert.Equal("WRONGTYPE", d.Save("Company", "", New dbPacket("Contact", "Contact=X")).Value("ErrorCode"))
         Dim res As dbResult = d.Save("Contact", "", New dbPacket("Contact", "Contact=Ann Lee,Company=Acme Ltd,Telephone\Phone1=+44 20 7946-0000,Telephone\Phone2=201"))
         Assert.True(res.Success)
@@ -132,7 +132,7 @@ Public Class DeviceTests
     Public Sub ContactFormsCreateAndShow()
         Dim h As New Host
         Dim d As devSip.Device = h.Device
-        d.Load()
+        h.Load()
         Dim xValues As New dbPacket("Contact", "DisplayTel=020 7946 0000,Tel=442079460000,Location\Area\Name=London,Location\Area\NonGeographic=0")
         Assert.True(d.DoAction("CreateContact", "", xValues).Success)
         Dim frm As devSip.frmContact = OpenContactForm()

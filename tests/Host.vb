@@ -13,6 +13,7 @@ Public Class Host
 
     Shared Sub New()
         ' Contacts.dat and the call history go to a folder of the tests' own.
+        Directory.CreateDirectory(Home)
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Home, "config"))
         Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Home, "data"))
         ' Each loaded device keeps pool threads waiting (its keep-alive timer, its registration
@@ -58,6 +59,17 @@ Public Class Host
         Device.Initialize(xSettings.SubPacket("Configuration").Clone(""))
         m_Hosts.Add(Me)
     End Sub
+
+    ''' <summary>Loads the device. A Load that failed only on a SIP port in use (Init: …) is tried
+    ''' again, on another port, as the device's own KeepAliveTimer would do later.</summary>
+    Public Function Load() As dbResult
+        Dim res As dbResult = Device.Load()
+        For i As Integer = 1 To 2
+            If res.Success OrElse Not res.ErrorText Like "Init: *" Then Exit For
+            res = Device.Load()
+        Next
+        Return res
+    End Function
 
     ''' <summary>Unloads, in the background, the devices created so far, as the host does on exit.</summary>
     Public Shared Sub UnloadAll()

@@ -13,7 +13,7 @@ Public Class PartnerTests
 
     Private Shared Function Loaded(Optional sBranding2 As String = "") As Host
         Dim h As New Host(PartnerSettings(sBranding2))
-        Assert.True(h.Device.Load().Success)
+        Assert.True(h.Load().Success)
         Assert.NotNull(h.WaitForState("ONHOOK"))
         Assert.NotNull(h.WaitFor(Function(e) e.Value("Event") = "READY"))
         Return h

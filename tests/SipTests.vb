@@ -13,7 +13,7 @@ Public Class SipTests
         ' Each device its own extension, so that calls reach the right one.
         m_LastExtension += 1
         Dim h As New Host(Host.Settings("Id=Sip" & m_LastExtension & ",Device=" & m_LastExtension & ",Username=" & m_LastExtension & If(Len(sConfig) > 0, "," & sConfig, "")))
-        Assert.True(h.Device.Load().Success)
+        Assert.True(h.Load().Success)
         Assert.NotNull(h.WaitForState("ONHOOK"))
         Return h
     End Function
@@ -62,12 +62,12 @@ Public Class SipTests
     <Fact>
     Public Sub RegistrationFailures()
         Dim h As New Host(Host.Settings("Password=" & Common.EncodeText("wrong")))
-        h.Device.Load()
+        h.Load()
         Assert.NotNull(h.WaitForState("FAILED"))
         Assert.Equal("Registration error: Wrong password", h.WaitFor(Function(p) p.Value("Event") = "ERROR").Value("Text"))
         ' Nothing answers on port 5999: the check after 7.5 seconds fails the registration.
         h = New Host(Host.Settings("Proxy=127.0.0.1:5999"))
-        h.Device.Load()
+        h.Load()
         Assert.Null(h.WaitForState("FAILED", 6))
         Assert.NotNull(h.WaitForState("FAILED", 15))
         Assert.Equal("Registration error: Could not connect to the server", h.WaitFor(Function(p) p.Value("Event") = "ERROR").Value("Text"))

@@ -24,7 +24,7 @@ Public Class WebTests
 
     Private Shared Function Loaded(sConfig As String, sBranding2 As String) As Host
         Dim h As New Host(Host.Settings(sConfig, "Id=B2," & sBranding2))
-        h.Device.Load()
+        h.Load()
         Return h
     End Function
 

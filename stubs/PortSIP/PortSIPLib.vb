@@ -229,8 +229,11 @@ Namespace PortSIP
 
         Public Function initialize(transport As TRANSPORT_TYPE, localIP As String, localSIPPort As Integer, logLevel As PORTSIP_LOG_LEVEL, logFilePath As String, maxCallLines As Integer, sipAgent As String, audioDeviceLayer As Integer, videoDeviceLayer As Integer, tlsCertificatesRootPath As String, tlsCipherList As String, verifyTLSCertificate As Boolean) As Integer
             Try
-                m_Socket = New UdpClient(New IPEndPoint(IPAddress.Parse(localIP), localSIPPort))
+                ' The port is this engine's alone: a port in use fails, as a native socket would.
+                m_Socket = New UdpClient(AddressFamily.InterNetwork) With {.ExclusiveAddressUse = True}
+                m_Socket.Client.Bind(New IPEndPoint(IPAddress.Parse(localIP), localSIPPort))
             Catch ex As Exception
+                If m_Socket IsNot Nothing Then m_Socket.Close()
                 Return PortSIP_Errors.ECoreCreateTransportFailure
             End Try
             m_LocalIP = localIP

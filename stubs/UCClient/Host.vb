@@ -113,7 +113,8 @@ Namespace UCClient
             Dim s As String = If(sText, "")
             If Texts.ContainsKey(s) Then s = Texts(s)
             If Not bAccelerator Then s = Replace(s, "&", "")
-            Return Replace(Replace(s, "<1>", sP1), "<2>", sP2)
+            ' Replace gives Nothing for an empty text: an empty text stays empty.
+            Return If(Replace(Replace(s, "<1>", sP1), "<2>", sP2), "")
         End Function
 
         Public Sub TranslateComponent(oControl As Control)
