@@ -159,14 +159,9 @@ Public Class Pbx
 
     Friend Sub New(iPort As Integer, sServer As String)
         m_Sipp = Sipp("pbx.xml", "-p " & iPort & " -key pass secret -key mediaport " & MediaPort & " -key server """ & sServer & """")
-        ' Ready once the port is taken.
+        ' Ready once the port is taken. A bind of our own to test it would make sipp's bind fail.
         For i As Integer = 1 To 50
-            Try
-                Using New Net.Sockets.UdpClient(New Net.IPEndPoint(Net.IPAddress.Loopback, iPort))
-                End Using
-            Catch ex As Net.Sockets.SocketException
-                Exit For
-            End Try
+            If Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveUdpListeners().Any(Function(ep) ep.Port = iPort) Then Exit For
             Thread.Sleep(100)
         Next
     End Sub
