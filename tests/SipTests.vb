@@ -143,9 +143,10 @@ Public Class SipTests
     <Fact>
     Public Sub ManagedBlindTransfer()
         ' A Samsung SCM server: a blind transfer becomes a consult call completed a second later.
-        ' Its port lies outside the softphones' own (5000 to 5999), which devices still about hold.
-        Using oSamsung As New Pbx(6075, "SAMSUNG SCM")
-            Dim h As Host = Registered("Proxy=127.0.0.1:6075")
+        ' Its port lies outside the softphones' own (5000 to 5999), which devices still about hold,
+        ' and outside sipp's media ports (6000 upward).
+        Using oSamsung As New Pbx(7075, "SAMSUNG SCM")
+            Dim h As Host = Registered("Proxy=127.0.0.1:7075")
             Dim n As Integer
             Dim sFirst As String = Connected(h, n)
             Assert.True(h.Device.TransferBlind(sFirst, "204").Success)
