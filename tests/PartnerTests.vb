@@ -28,8 +28,9 @@ Public Class PartnerTests
         Assert.Contains(CType(d.GetProperty("LOG"), dbPacket).SubPackets(), Function(r) r.Value("Data") = "Partner loaded")
         Dim n As Integer = h.Events.Count
         d.MakeCall("201")
-        ' The engine's 100 Trying may post DIALING before MakeCall posts the number.
-        Dim xCall As dbPacket = h.WaitFor(Function(e) e.Value("Call\CalledContact\Tel") = "201", 10, n)
+        ' The engine's 100 Trying and 180 Ringing may post DIALING and RINGBACK before MakeCall
+        ' posts its DIALING with the number and the caller's name.
+        Dim xCall As dbPacket = h.WaitFor(Function(e) e.Value("State") = "DIALING" AndAlso e.Value("Call\CalledContact\Tel") = "201", 10, n)
         Assert.Equal("Andy", xCall.Value("Call\CalledContact\Name"))
         Assert.Equal("Reception", xCall.Value("Call\CallerContact\Name"))
         d.Hangup(xCall.Id)
