@@ -168,12 +168,10 @@ Public Class Pbx
 
     ''' <summary>Starts sipp with a scenario of stubs/pbx on 127.0.0.1.</summary>
     Public Shared Function Sipp(sScenario As String, sArgs As String) As Process
-        Dim psi As New ProcessStartInfo("sipp", "-sf """ & Path.Combine(Host.Root, "stubs", "pbx", sScenario) & """ -i 127.0.0.1 -nostdin " & sArgs) With {
-            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        Dim p As Process = Process.Start(psi)
-        p.BeginOutputReadLine()
-        p.BeginErrorReadLine()
-        Return p
+        ' Its screen goes to /dev/null, not to a pipe of ours: on Mono, a pipe closed (as a Using
+        ' block ends) while a reader waits on it passes that reader's next read to whatever then
+        ' takes the same file number, such as a softphone's SIP socket, whose message it swallows.
+        Return Process.Start(New ProcessStartInfo("sh", "-c 'exec sipp -sf """ & Path.Combine(Host.Root, "stubs", "pbx", sScenario) & """ -i 127.0.0.1 -nostdin " & sArgs & " >/dev/null 2>&1'") With {.UseShellExecute = False})
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
