@@ -233,6 +233,7 @@ DoneNormal:
             m_Extension = m_User
         End If
         If Len(m_Proxy) = 0 Then m_Proxy = m_Server
+        If Len(m_Proxy2) = 0 Then m_Proxy2 = m_Proxy
         If InStr(m_Proxy, ":") > 0 Then
             ' Splits "host:port" into host and port, so "host:5061" gives port 5061. The colon is
             ' appended so InStr always finds one.
@@ -240,7 +241,6 @@ DoneNormal:
             m_Proxy = Left(m_Proxy, InStr(m_Proxy & ":", ":") - 1)
         End If
 
-        If Len(m_Proxy2) = 0 Then m_Proxy2 = m_Proxy
         If InStr(m_Proxy2, ":") > 0 Then
             m_ProxyPort2 = Val(Mid(m_Proxy2, InStr(m_Proxy2 & ":", ":") + 1))
             m_Proxy2 = Left(m_Proxy2, InStr(m_Proxy2 & ":", ":") - 1)

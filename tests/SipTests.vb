@@ -29,10 +29,10 @@ Public Class SipTests
         Return devSip.devSIPGlobal.gSipLog
     End Function
 
-    ''' <summary>Whether the SIP log comes to match sPattern within iSeconds.</summary>
-    Private Shared Function LogMatches(sPattern As String, Optional iSeconds As Integer = 8) As Boolean
+    ''' <summary>Whether the SIP log, from iFrom on, comes to match sPattern within iSeconds.</summary>
+    Private Shared Function LogMatches(sPattern As String, Optional iSeconds As Integer = 8, Optional iFrom As Integer = 0) As Boolean
         Dim tEnd As Date = Now.AddSeconds(iSeconds)
-        Do Until Regex.IsMatch(SipLog(), sPattern)
+        Do Until Regex.IsMatch(SipLog().Substring(iFrom), sPattern)
             If Now > tEnd Then Return False
             Thread.Sleep(100)
         Loop
@@ -57,6 +57,10 @@ Public Class SipTests
         Assert.Equal("ONHOOK", h.Device.State)
         h.Device.Unload()
         Assert.Contains("Expires: 0", SipLog())
+        ' The next Load registers through Proxy2, which falls back to Proxy, port included.
+        Dim n As Integer = SipLog().Length
+        Assert.True(h.Load().Success)
+        Assert.True(LogMatches("Rcvd\r\nSIP/2\.0 200 OK\r\n((?!\r\n\r\n)[\s\S])*To: <sip:" & m_LastExtension & "@", 8, n))
     End Sub
 
     <Fact>
@@ -219,7 +223,9 @@ Public Class SipTests
         Dim sFirst As String = Connected(h, n)
         Assert.True(d.SetupTransfer(sFirst, "202").Success)
         Assert.NotNull(h.WaitForCall("HELDXFER", 10, n))
-        Dim sConsult As String = h.WaitFor(Function(e) e.Id <> sFirst AndAlso e.Value("State") = "DIALING", 10, n).Id
+        ' Once the consult call rings back, as its user hears it: a 100 or 180 that the engine
+        ' takes while the call is hung up would post it again after its CONNECTIONREMOVE.
+        Dim sConsult As String = h.WaitFor(Function(e) e.Id <> sFirst AndAlso e.Value("State") = "RINGBACK", 10, n).Id
         Assert.Equal(2, d.ConnectionsCount)
         Assert.Equal(2, d(sConsult))
         Assert.Equal(sFirst, d.GetConnection(1).Id)
