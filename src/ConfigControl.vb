@@ -301,6 +301,7 @@ Public Class ConfigControl
 			iItemCount += 1
 			If iItemCount Mod 10 = 0 Then Application.DoEvents()
 		Loop
+		rs.Close()
 		locCountry.Enabled = True
 		locArea.Enabled = True
 
@@ -322,6 +323,7 @@ Public Class ConfigControl
 		Dim rs As OleDb.OleDbDataReader
 
 		gLocPath = My.Application.Info.DirectoryPath & "\"
+		gLocConn.Close()
 		gLocConn = New OleDb.OleDbConnection
 
 		If Environment.Is64BitProcess Then
@@ -354,14 +356,18 @@ Public Class ConfigControl
 		End If
 		rs = cmd.ExecuteReader
 		If rs IsNot Nothing Then
+			locCountry.Items.Clear()
 			Do While rs.Read()
 				Dim loc As New clsLocation
 				loc.Id = rs("Id")
 				loc.Name = rs("Name") & ""
 				loc.Code = rs("Code") & ""
 				loc.Prefix = IIf(rs("StdAccess") & "" <> "1", rs("StdAccess") & "", "")
+				loc.InternationalAccess = rs("InternationalAccess") & ""
+				loc.StdAccess = rs("StdAccess") & ""
 				locCountry.Items.Add(loc)
 			Loop
+			rs.Close()
 		End If
 
 		If Val(m_Config("LocationCountryId")) > 0 Then

@@ -65,13 +65,13 @@ cont:
     Dim mr As New ManualResetEvent(False)
 
     ' The loop sends a digit, drops it from the front of the string, then pauses 160 ms to match
-    ' the 160 ms tone length. Only the last sendDtmf return code reaches the result, so an earlier
-    ' failure followed by a success still reports SUCCESS.
+    ' the 160 ms tone length. The first failing sendDtmf return code reaches the result.
     While Len(DTMF) > 0
       ' InStr gives the tone code as the digit's position: "5" gives 5, "*" gives 10, "#" gives
       ' 11. "0" is not in the list, so InStr returns 0, which is the code for digit 0. Any other
       ' character not in the list also sends 0.
-      ret = m_sdkLib.sendDtmf(Val(c.HostId), PortSIP.DTMF_METHOD.DTMF_RFC2833, InStr("123456789*#", Left(DTMF, 1)), 160, True)
+      Dim iSent As Integer = m_sdkLib.sendDtmf(Val(c.HostId), PortSIP.DTMF_METHOD.DTMF_RFC2833, InStr("123456789*#", Left(DTMF, 1)), 160, True)
+      If ret = 0 Then ret = iSent
       DTMF = Mid(DTMF, 2)
       ' The event is never set, so this is a plain 160 ms pause and it always runs the full time.
       mr.WaitOne(160)
@@ -109,6 +109,7 @@ cont:
     ConfigTemp = Config
     frm.ConfigControl1.m_Device = Me
     frm.ShowDialog()
+    frm.Dispose()
 
     Res = New dbResult("SUCCESS", ConfigTemp)
     Return res
@@ -620,7 +621,7 @@ cont:
           m_StdAccess = Loc.Value("Country\StdAccess", "")
           m_DialingRule = Loc.Value("Area\DialingRule", "")
           m_OverlayCode = Loc.Value("Area\OverlayCode", "")
-          m_LocalAreas = Loc.Value("Area\OverlayCode", "")
+          m_LocalAreas = Loc.Value("Area\LocalAreas", "")
 
           m_CountryCode = Loc.Value("Country\Code")
           m_AreaCode = Loc.Value("Area\Code")

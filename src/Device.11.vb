@@ -44,6 +44,7 @@ Partial Public Class Device
         If vResponse Is Nothing Then Return New dbPacket
         If vResponse.StatusCode = HttpStatusCode.Found Then
             vHttp = HttpWebRequest.Create(CStr(vResponse.Headers("Location")))
+            vResponse.Close()
             vHttp.Method = "GET"
             vHttp.Credentials = oCredentials
             vResponse = vHttp.GetResponse()

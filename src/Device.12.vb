@@ -485,8 +485,8 @@ ErrProc:
 
 		Dim dbValues As New dbValues
 
-		' Only the urgent new count drives the indicator: 0 gives "OFF", 3 gives 3.
-		m_LocalData.Value("MessageState") = IIf(urgentNewMessageCount = 0, "OFF", urgentNewMessageCount)
+		' The new count, urgent ones included, drives the indicator: 0 gives "OFF", 3 gives 3.
+		m_LocalData.Value("MessageState") = IIf(newMessageCount = 0, "OFF", newMessageCount)
 		PostEvent("Update", m_LocalData)
 
 		Exit Function

@@ -162,6 +162,7 @@ Partial Public Class Device
             Vars = Connections(i).Clone("")
             If Len(sState) Then
                 Connections(i).Value("State") = sState
+                Vars.value("State") = sState
             Else
                 Vars.value("State") = Connections(i).value("State")
             End If
@@ -175,8 +176,8 @@ Partial Public Class Device
             End If
 
             If m_State = "OFFLINE" Then sDevicestate = m_State
-            ' Every branch leaves the loop, so the first connection in slot order with a
-            ' non-empty Id alone decides the device state.
+            ' A ringing connection in any slot decides the device state; else a held one,
+            ' else any other one.
             For i = 1 To UBound(Connections)
                 If Not Connections(i) Is Nothing AndAlso
                     Len(Connections(i).Id) Then
@@ -186,11 +187,8 @@ Partial Public Class Device
                             Exit For
                         Case "HELD", "HELDXFER"
                             sDevicestate = "HELD"
-                            Exit For
                         Case Else '"CONNECTED", "CONFERENCED", "DIALING", "DIALTONE"
-                            If sDevicestate = "HELD" Then Exit For
-                            sDevicestate = "OFFHOOK"
-                            Exit For
+                            If sDevicestate <> "HELD" Then sDevicestate = "OFFHOOK"
                     End Select
                 End If
             Next
@@ -256,7 +254,7 @@ EH:         DealError(Err.Description & " @ RaiseDeviceEvent")
         ' trailing ";". An item written last without one is not matched by them.
         Select Case sState
             Case "DIALBACK"
-                sActions = "Answer;Hangup"
+                sActions = "Answer;Hangup;"
 
             Case "TRANSFERING"
                 sActions = "Cancel"

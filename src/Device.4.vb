@@ -110,11 +110,11 @@ Partial Public Class Device
         End If
 
 
-        ' Paging always skips 50 rows per earlier page, whatever iMaxRows is. Page 3 skips 100
-        ' rows, and page 1, 0 or a negative page skips none.
-        iPageNo = (iPageNo - 1) * 50
         ' A zero or negative row limit means 50 rows.
         If iMaxRows <= 0 Then iMaxRows = 50
+        ' Paging skips iMaxRows rows per earlier page: with 50 rows a page, page 3 skips 100
+        ' rows, and page 1, 0 or a negative page skips none.
+        iPageNo = (iPageNo - 1) * iMaxRows
 
         While rows.Read
             If iPageNo > 0 Then
@@ -157,6 +157,7 @@ Partial Public Class Device
             If iMaxRows <= 0 Then Exit While
         End While
 
+        rows.Close()
         cmd.Dispose()
 
         Return New UCClient.dbResult("SUCCESS", packet)

@@ -101,9 +101,8 @@ SkipErrorHandler:
 
         ' Get the body
         Dim objResponseStream As Stream = objResp.GetResponseStream()
-        ' Code page 0 selects the system default encoding, while the request body is sent as
-        ' UTF-8.
-        Dim sEncoding As Encoding = Encoding.GetEncoding(0)
+        ' The body is read as UTF-8, as the request body is sent.
+        Dim sEncoding As Encoding = Encoding.UTF8
         Dim objStreamReader As StreamReader = New StreamReader(objResponseStream, sEncoding)
         If objStreamReader Is Nothing Then Return ""
         Dim sAnswer = objStreamReader.ReadToEnd

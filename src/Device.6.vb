@@ -215,11 +215,12 @@ DoneNormal:
         Dim liLogLevel As Integer = IIf(InStr(Command(), "-debug", CompareMethod.Text) > 0, PortSip.PORTSIP_LOG_LEVEL.PORTSIP_LOG_DEBUG, PortSip.PORTSIP_LOG_LEVEL.PORTSIP_LOG_ERROR)
         Dim rc As Integer
         Dim i As Integer
-        ' Only a transport-creation failure is retried, at most three times; any other result ends
-        ' the loop at once.
+        ' Only a transport-creation failure is retried, each time on another random port, at most
+        ' three times; any other result ends the loop at once.
         For i = 1 To 3
             rc = m_sdkLib.initialize(PortSip.TRANSPORT_TYPE.TRANSPORT_UDP, m_SourceIP, liLocalPort, liLogLevel, My.Computer.FileSystem.SpecialDirectories.Temp, 5, "SIP Softphone " & modVersion.GetVersionFull, 0, 0, "", "", False)
             If rc <> PortSip.PortSip_Errors.ECoreCreateTransportFailure Then Exit For
+            liLocalPort = Int(Rnd() * 1000) + 5000
         Next
         ' On any later failure the SDK is uninitialised before the callback handlers are released;
         ' here only the handlers exist.
@@ -290,22 +291,22 @@ DoneNormal:
         Dim registerTimer As Integer = Val(m_Config.Value("RegisterTimer"))
         ' A blank, zero or non-numeric timer gives 300 seconds.
         If registerTimer = 0 Then registerTimer = 300
+        ' RegisterCheck raises a registration failure if this state is still 0 after 7.5 seconds,
+        ' so it must be cleared before the server can answer the registration.
+        m_RegistrationState = 0
         rc = m_sdkLib.registerServer(registerTimer, 0)
         If rc <> PortSip.PortSip_Errors.ECoreErrorNone Then
             m_sdkLib.unInitialize()
             m_sdkLib.releaseCallbackHandlers()
             Return New dbResult("FAILURE", "UNDERLYING", "Register: " & rc.ToString)
         End If
-        ' RegisterCheck raises a registration failure if this state is still 0 after 7.5 seconds,
-        ' so it must be cleared before the work item is queued.
-        m_RegistrationState = 0
         ThreadPool.QueueUserWorkItem(AddressOf RegisterCheck)
 
         AppendLog("Loading areas")
         ' LocationAreaId wins over Area; a non-numeric value becomes location 0.
         m_LocationId = Val(m_Config.Value("LocationAreaId", m_Config.Value("Area")))
         Areas.AddLocation(m_LocationId)
-        m_TrunkAccess = m_Config.Value("TrunkAccess")
+        m_TrunkAccess = m_Config.Value("TrunkAccess", m_Config.Value("Server2"))
 
         Dim loArea As dbPacket = Areas.gLocations.SubPacket("Loc" & m_LocationId)
         m_Location = loArea.Clone("Location")
@@ -314,7 +315,7 @@ DoneNormal:
         m_StdAccess = loArea.Value("Country\StdAccess", "")
         m_DialingRule = loArea.Value("Area\DialingRule", "")
         m_OverlayCode = loArea.Value("Area\OverlayCode", "")
-        m_LocalAreas = loArea.Value("Area\OverlayCode", "")
+        m_LocalAreas = loArea.Value("Area\LocalAreas", "")
 
         ' Configured country and area codes override those of the location.
         m_CountryCode = m_Config.Value("LocationCountry", loArea.Value("Country\Code"))

@@ -49,7 +49,7 @@ Partial Public Class Device
 
                 Dim url = m_Branding2.GetText("ProvisioningUrl", "https://" & m_Config.Value("Ip", ""))
                 AppendLog("Provisioning", "")
-                Dim Packet = GetRequest2(url & "/gettoken", "POST", "{""username"":""" & m_Config.Value("User", "") & """, ""password"":""" & UCClient.Common.DecodeText(m_Config.Value("Password", "")) & """}")
+                Dim Packet = GetRequest2(url & "/gettoken", "POST", "{""username"":" & JsonConvert.ToString(m_Config.Value("User", "")) & ", ""password"":" & JsonConvert.ToString(UCClient.Common.DecodeText(m_Config.Value("Password", ""))) & "}")
                 Dim token = Packet.Value("token")
                 Dim Packet2 As New UCClient.dbPacket
                 ' Without a token no second request is sent, and the empty packet goes on to the
@@ -284,7 +284,8 @@ EH:
         ' Default to system as specified 
         vol_g = 0
         ' SDK and WaveOut device indexes are numbered separately, so spk is searched for again in
-        ' WaveOut numbering.
+        ' WaveOut numbering; with no match it is -1, the default output device.
+        spk = -1
         For j = 0 To NAudio.Wave.WaveOut.DeviceCount - 1
             Dim info As NAudio.Wave.WaveOutCapabilities = NAudio.Wave.WaveOut.GetCapabilities(j)
             vol = InStr(m_SpeakerName, NiceDevice(info.ProductName.ToString), CompareMethod.Text)
@@ -348,9 +349,9 @@ EH:
 
     Private Function NiceDevice(sName As String) As String
         On Error Resume Next
-        ' This strips numeric prefixes from "1- " to "40- ", e.g. "3- USB Headset" becomes "USB
-        ' Headset".
-        For i As Integer = 1 To 40
+        ' This strips numeric prefixes from "40- " down to "1- ", e.g. "3- USB Headset" becomes "USB
+        ' Headset", and "11- USB Headset" too.
+        For i As Integer = 40 To 1 Step -1
             If InStr(sName, CStr(i) & "- ", CompareMethod.Binary) > 0 Then sName = Replace(sName, CStr(i) & "- ", "", , , CompareMethod.Binary)
         Next
         Return sName

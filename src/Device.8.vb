@@ -281,9 +281,11 @@ localExit:
                         dbRec.Value("Name") = dbr("Code") & " - " & dbr("Name")
                         dbReturn.Append(dbRec)
                     End While
+                    dbr.Close()
                 Else
                     AppendLog("Areas.lib not available", "")
                 End If
+                dbAreas.Close()
 
                 Return dbReturn
 
@@ -316,9 +318,11 @@ localExit:
                         dbRec.Value("Name") = dbr("Code") & " - " & dbr("Name")
                         dbReturn.Append(dbRec)
                     End While
+                    dbr.Close()
                 Else
                     AppendLog("Areas.lib not available", "")
                 End If
+                dbAreas.Close()
 
                 Return dbReturn
 

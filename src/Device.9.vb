@@ -384,6 +384,9 @@ L1:
             End If
         End If
         oCon = GetConnection(ConnectionId, "Held,HeldXfer")
+        If oCon Is Nothing Then
+            Return New UCClient.dbResult("FAILURE", "NOENTITY")
+        End If
         iRes = m_sdkLib.unHold(oCon.HostId)
         ' A call that was not on hold counts as resumed.
         If iRes = 0 Or iRes = PortSIP.PortSIP_Errors.ECoreCallNotHold Then
@@ -427,7 +430,11 @@ L1:
                         ' connection id and the new call's.
                         ThreadPool.QueueUserWorkItem(New WaitCallback(AddressOf DelayedTransfer), New Object() {oCon.Id, GetConnectionFromHostId(oRes.Value("CallId")).Id})
                     End If
+                Else
+                    Return New UCClient.dbResult("FAILURE", "NOENTITY")
                 End If
+            Else
+                Return oRes
             End If
         Else
             oCon = GetConnection(ConnectionId, "Connected")
@@ -485,8 +492,8 @@ L1:
             Return New UCClient.dbResult("FAILURE", "NOENTITY")
         End If
         iRes = m_sdkLib.forwardCall(CInt(Val(oCon.HostId)), Number)
-        PostConnection(oCon.HostId, "CLEARED")
         If iRes = 0 Then
+            PostConnection(oCon.HostId, "CLEARED")
             Return New UCClient.dbResult("SUCCESS")
         Else
             Return New UCClient.dbResult("FAILURE", "UNDERLYING", iRes.ToString)

@@ -146,10 +146,10 @@ Partial Public Class Device
                             Return New Connection(m)
                         ElseIf Len(ConnectionId) = 0 Then
                             ' State is a comma-separated list matched ignoring case. For example,
-                            ' "RINGING,HELD" becomes "RINGING,HELD," and matches a HELD connection
-                            ' because it contains "HELD,". An empty State matches any connection,
+                            ' "RINGING,HELD" becomes ",RINGING,HELD," and matches a HELD connection
+                            ' because it contains ",HELD,". An empty State matches any connection,
                             ' so the first used slot in array order wins.
-                            If (InStr(State & ",", .Value("State", Nothing) & ",", CompareMethod.Text) Or Len(State) = 0) Then
+                            If (InStr("," & State & ",", "," & .Value("State", Nothing) & ",", CompareMethod.Text) Or Len(State) = 0) Then
                                 ' ConnectionId and State are ByRef, so the caller gets back the id
                                 ' and state of the connection that was actually chosen.
                                 ConnectionId = .Id
@@ -263,20 +263,22 @@ ErrHandler:
         On Error GoTo ErrHandler
         Dim m As dbPacket
 
-        For Each conn As Connection In Connections
+        SyncLock Connections.SyncRoot
+            For Each conn As Connection In Connections
 
-            If Not conn Is Nothing AndAlso Len(conn.Id) > 0 Then
-                iCount = iCount + 1
-                If iCount = iIndex Then
+                If Not conn Is Nothing AndAlso Len(conn.Id) > 0 Then
+                    iCount = iCount + 1
+                    If iCount = iIndex Then
 
-                    m = conn.Clone("")
+                        m = conn.Clone("")
 
-                    AddCallActions(m)
+                        AddCallActions(m)
 
-                    Return New Connection(m)
+                        Return New Connection(m)
+                    End If
                 End If
-            End If
-        Next
+            Next
+        End SyncLock
 
         Return Nothing
 

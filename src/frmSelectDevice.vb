@@ -101,11 +101,10 @@ Err:
                 ' A nonzero result means the name could not be read, so that device is left out.
                 If phone.getRecordingDeviceName(i, Audio, 256) <> 0 Then Continue For
                 Name = NiceDevice(Audio.ToString)
-                ' A device is skipped when its cleaned name occurs anywhere in the saved list,
-                ' ignoring case. The saved entries were already added checked before ShowDialog
-                ' raised Load, so this keeps them from showing twice and keeps the chosen devices
-                ' at the top.
-                If InStr(m_Device, Name, CompareMethod.Text) <> 0 Then Continue For
+                ' A device is skipped when its cleaned name is a listed entry, ignoring case. The
+                ' saved entries were already added checked before ShowDialog raised Load, so this
+                ' keeps them from showing twice and keeps the chosen devices at the top.
+                If lstDevices.FindStringExact(Name) >= 0 Then Continue For
                 lstDevices.Items.Add(Name)
             Next
         End If
@@ -116,7 +115,7 @@ Err:
                 Audio = New StringBuilder(256)
                 If phone.getPlayoutDeviceName(i, Audio, 256) <> 0 Then Continue For
                 Name = NiceDevice(Audio.ToString)
-                If InStr(m_Device, Name, CompareMethod.Text) <> 0 Then Continue For
+                If lstDevices.FindStringExact(Name) >= 0 Then Continue For
                 lstDevices.Items.Add(Name)
             Next
         End If
@@ -130,7 +129,7 @@ Err:
                 ' not used.
                 If phone.getVideoCaptureDeviceName(i, Video, 256, Audio, 256) <> 0 Then Continue For
                 Name = NiceDevice(Audio.ToString)
-                If InStr(m_Device, Name, CompareMethod.Text) <> 0 Then Continue For
+                If lstDevices.FindStringExact(Name) >= 0 Then Continue For
                 lstDevices.Items.Add(Name)
             Next
         End If
@@ -146,14 +145,14 @@ Err:
     End Sub
 
     ''' <summary>
-    ''' Strips "1- " up to "40- " wherever they occur, so "2- Headset" becomes "Headset". Saved
-    ''' names are compared against this output, so any change here stops earlier choices from
-    ''' matching the enumerated devices.
+    ''' Strips "40- " down to "1- " wherever they occur, so "2- Headset" and "12- Headset" become
+    ''' "Headset". Saved names are compared against this output, so any change here stops earlier
+    ''' choices from matching the enumerated devices.
     ''' </summary>
     Private Function NiceDevice(ByVal sName As String) As String
         On Error Resume Next
 
-        For i As Integer = 1 To 40
+        For i As Integer = 40 To 1 Step -1
             If InStr(sName, i & "- ") > 0 Then
                 sName = Replace(sName, i & "- ", "")
             End If

@@ -30,10 +30,10 @@ Public Class DataTests
         Assert.Equal("201", res.FirstEntity.Value("CallHistory\CalledTel"))
         Assert.Equal("Ann Lee", res.FirstEntity.Value("CalledContact\Name"))
         Assert.Equal("359", res.Entities.Packet.SubPacket(2).Value("CallHistory\CalledTel"))
-        ' Page 2 skips 50 rows, whatever the page size.
-        res = h.Device.GetCalls(Nothing, 100, 2)
-        Assert.Equal(10, res.Entities.Count)
-        Assert.Equal("310", res.FirstEntity.Value("CallHistory\CalledTel"))
+        ' Page 2 skips one page of the page size.
+        res = h.Device.GetCalls(Nothing, 5, 2)
+        Assert.Equal(5, res.Entities.Count)
+        Assert.Equal("355", res.FirstEntity.Value("CallHistory\CalledTel"))
     End Sub
 
     <Fact>
@@ -44,15 +44,26 @@ Public Class DataTests
         Assert.True(File.Exists(sFile))
     End Sub
 
+    ''' <summary>How many files of this process are open on Areas.lib.</summary>
+    Private Shared Function AreasOpen() As Integer
+        Dim psi As New ProcessStartInfo("ls", "-l /proc/" & Process.GetCurrentProcess().Id & "/fd") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using p As Process = Process.Start(psi)
+            Return Text.RegularExpressions.Regex.Matches(p.StandardOutput.ReadToEnd(), "Areas\.lib").Count
+        End Using
+    End Function
+
     <Fact>
     Public Sub CountriesAreasAndLocation()
         Dim h As New Host
         h.Load()
+        ' Each list closes the file it read.
+        Dim iOpen As Integer = AreasOpen()
         Dim xCountries As dbPacket = h.Device.GetProperty("COUNTRIES")
         Assert.Equal({"39 - Italy", "7 - Russia", "44 - United Kingdom", "1 - United States"}, xCountries.SubPackets().Select(Function(p) CStr(p.Value("Name"))))
         Dim xAreas As dbPacket = h.Device.GetProperty("AREAS:1")
         Assert.Equal({"4420 - London", "44161 - Manchester"}, xAreas.SubPackets().Select(Function(p) CStr(p.Value("Name"))))
         Assert.Equal(0, CType(h.Device.GetProperty("AREAS:x"), dbPacket).Count)
+        Assert.True(AreasOpen() <= iOpen)
         Dim xArea As dbPacket = h.Device.GetProperty("AREA:01617654321")
         Assert.Equal("Manchester", xArea.Value("Area\Name"))
         Assert.Equal("01617654321", xArea.Value("DisplayTel"))
@@ -75,13 +86,20 @@ Public Class DataTests
     Public Sub ExternalNoFollowsTheLocation()
         Assert.Equal({"201", "902079460000", "90033123456789", "*72123456"},
                      Dialled("LocationAreaId=1,LocationCountry=44,LocationArea=020,TrunkAccess=9", "201", "+44 (0)20 7946 0000", "0033 1 23 45 67 89", "*72123456"))
-        Assert.Equal({"95550100", "912125550100", "9011442079460000"},
-                     Dialled("LocationAreaId=5,LocationCountry=1,LocationArea=518,TrunkAccess=9", "518-555-0100", "(212) 555-0100", "+44 20 7946 0000"))
+        ' Albany's local areas: 518 and 838, dialled in seven digits.
+        Assert.Equal({"95550100", "95550100", "912125550100", "9011442079460000"},
+                     Dialled("LocationAreaId=5,LocationCountry=1,LocationArea=518,TrunkAccess=9", "518-555-0100", "838-555-0100", "(212) 555-0100", "+44 20 7946 0000"))
         Assert.Equal({"96465550100", "915185550100"},
                      Dialled("LocationAreaId=4,LocationCountry=1,LocationArea=212,TrunkAccess=9", "646 555 0100", "518 555 0100"))
         Assert.Equal({"91234567", "988121234567"},
                      Dialled("LocationAreaId=7,LocationCountry=7,LocationArea=495,TrunkAccess=9", "495 123 4567", "812 123 4567"))
         Assert.Equal({"00612345678"}, Dialled("LocationAreaId=6,LocationCountry=39,LocationArea=06,TrunkAccess=0", "06 1234 5678"))
+        ' With no TrunkAccess, Server2 gives the trunk prefix.
+        Dim x As dbPacket = Host.Settings("LocationAreaId=1,LocationCountry=44,LocationArea=020,Server2=9")
+        x.SubPacket("Configuration").Value("TrunkAccess") = ""
+        Dim h As New Host(x)
+        h.Load()
+        Assert.Equal("902079460000", h.Device.ExternalNo("+44 (0)20 7946 0000"))
     End Sub
 
     <Fact>
@@ -103,9 +121,9 @@ Public Class DataTests
             Assert.Equal("44 - United Kingdom", Host.Field(ctl, "locCountry").Text)
             Assert.Equal("0161 - Manchester", cmbArea.Text)
             Dim x As dbPacket = ctl.GetValues()
-            Assert.Equal("C1|pbx.example|200|u200|pw|127.0.0.1:5070|9|44|2|0161|1",
+            Assert.Equal("C1|pbx.example|200|u200|pw|127.0.0.1:5070|9|44|2|0161|1|00|0",
                          String.Join("|", x("Id"), x("Server"), x("Device"), x("Username"), Common.DecodeText(x("Password")), x("Proxy"), x("TrunkAccess"),
-                                     x("LocationCountry"), x("LocationAreaId"), x("LocationArea"), x("LocationCountryId")))
+                                     x("LocationCountry"), x("LocationAreaId"), x("LocationArea"), x("LocationCountryId"), x("InternationalAccess"), x("StdAccess")))
             ' The serial's eighth character checks the other seven.
             Dim lblValid As Label = Host.Field(ctl, "picSerialValid")
             Host.Field(ctl, "licSerial").Text = "1111111E"

@@ -5,7 +5,7 @@ Public Class PartnerTests
     Private Const Peers As String = "Peers\Peer\Id=Device:201,Peers\Peer\ShortName=201,Peers\Peer\Name=Andy"
 
     Private Shared Function PartnerSettings(Optional sBranding2 As String = "") As dbPacket
-        Dim x As dbPacket = Host.Settings("LocationAreaId=2,PickupCode=*8,DisplayName=Reception,Proxy2=," & Peers, "Id=B2,PbxSip=UC" & sBranding2)
+        Dim x As dbPacket = Host.Settings("LocationAreaId=5,PickupCode=*8,DisplayName=Reception,Proxy2=," & Peers, "Id=B2,PbxSip=UC" & sBranding2)
         x.SubPacket("Configuration").Value("CallHistory\Call\Direction") = "OUT"
         x.SubPacket("Configuration").Value("CallHistory\Call\CallHistory\CalledTel") = "201"
         Return x
@@ -24,7 +24,9 @@ Public Class PartnerTests
         Dim h As Host = Loaded()
         Dim d As devSip.Device = h.Device
         Assert.Equal("127.0.0.1:5070", CType(d.GetProperty("CONFIGURATION"), dbPacket).Value("Proxy2"))
-        Assert.Equal("Manchester", CType(d.GetProperty("LOCATION"), dbPacket).Value("Area\Name"))
+        Assert.Equal("Albany", CType(d.GetProperty("LOCATION"), dbPacket).Value("Area\Name"))
+        ' The partner's location gives the local areas: 838 is dialled in seven digits.
+        Assert.Equal("95550100", d.ExternalNo("838 555 0100"))
         Assert.Contains(CType(d.GetProperty("LOG"), dbPacket).SubPackets(), Function(r) r.Value("Data") = "Partner loaded")
         Dim n As Integer = h.Events.Count
         d.MakeCall("201")

@@ -92,7 +92,7 @@ Public Class SipTests
         Assert.Equal("Far Phone", xCall.Value("Call\CalledContact\Name"))
         Assert.Contains("Hold(,ConnectionId=" & xCall.Id & ")", xCall.OuterXml)
         Assert.True(d.Hangup(xCall.Id).Success)
-        Assert.NotNull(h.WaitForCleared(5, n))
+        Assert.Equal("CLEARED", h.WaitForCleared(5, n).Value("State"))
         Assert.NotNull(h.WaitForState("ONHOOK", 10, n))
         Assert.Contains("BYE sip:", SipLog())
         Assert.Equal("MISSINGPARAMETER", d.Hangup("").Value("ErrorCode"))
@@ -136,6 +136,8 @@ Public Class SipTests
         Dim sFirst As String = Connected(h, n)
         Using p As Process = Caller()
             Dim sSecond As String = h.WaitForCall("RINGING", 10, n).Id
+            ' The call that rings in a later slot shows in the device state.
+            Assert.NotNull(h.WaitForState("RINGING", 10, n))
             Assert.True(h.Device.Answer(sSecond).Success)
             Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "HELD", 10, n))
             Assert.NotNull(h.WaitFor(Function(e) e.Id = sSecond AndAlso e.Value("State") = "CONNECTED", 10, n))
@@ -152,6 +154,7 @@ Public Class SipTests
         Using oSamsung As New Pbx(7075, "SAMSUNG SCM")
             Dim h As Host = Registered("Proxy=127.0.0.1:7075")
             Dim n As Integer
+            Assert.Equal("NOENTITY", h.Device.TransferBlind("nosuchcall", "204").Value("ErrorCode"))
             Dim sFirst As String = Connected(h, n)
             Assert.True(h.Device.TransferBlind(sFirst, "204").Success)
             Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "HELDXFER", 10, n))
@@ -206,6 +209,7 @@ Public Class SipTests
         Assert.NotNull(h.WaitForCall("HELD", 10, n))
         Assert.Contains("a=sendonly", SipLog())
         Assert.Equal("NOENTITY", d.SendDTMF("nosuchcall", "1").Value("ErrorCode"))
+        Assert.Equal("NOENTITY", d.Unhold("nosuchcall").Value("ErrorCode"))
         Assert.True(d.Unhold(sId).Success)
         Assert.NotNull(h.WaitForCall("CONNECTED", 10, n))
         Assert.True(d.Hold(sId).Success)
@@ -235,6 +239,7 @@ Public Class SipTests
         Assert.True(d.TransferCancel(sFirst, sConsult) Is Nothing)
         Assert.NotNull(h.WaitFor(Function(e) e.Id = sFirst AndAlso e.Value("State") = "CONNECTED", 10, n))
         Assert.Equal(1, d.ConnectionsCount)
+        Assert.Equal("", d.GetConnectionId("Disconnected"))
         d.Hangup(sFirst)
     End Sub
 
@@ -304,8 +309,8 @@ Public Class SipTests
         Dim h As Host = Registered()
         Dim n As Integer = h.Events.Count
         CallSoftphone("voicemail.xml", "").WaitForExit(5000)
-        Assert.NotNull(h.WaitFor(Function(e) e.Value("Event") = "Update" AndAlso e.Value("MessageState") = "1", 10, n))
-        Assert.Equal("1", CType(h.Device.GetProperty("DATA"), dbPacket).Value("MessageState"))
+        Assert.NotNull(h.WaitFor(Function(e) e.Value("Event") = "Update" AndAlso e.Value("MessageState") = "2", 10, n))
+        Assert.Equal("2", CType(h.Device.GetProperty("DATA"), dbPacket).Value("MessageState"))
         h.Device.MakeCall("201")
         Dim sId As String = h.WaitForCall("CONNECTED", 10, n).Id
         Assert.True(h.Device.BeginVideo(sId).Pending)

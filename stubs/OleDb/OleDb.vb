@@ -9,6 +9,8 @@ Namespace Global.System.Data.OleDb
     Public Class OleDbConnection
         Implements IDisposable
         Friend ReadOnly Sqlite As New SqliteConnection
+        ''' <summary>SQLite keeps the file open until the statements on it are freed.</summary>
+        Friend ReadOnly Commands As New List(Of SqliteCommand)
 
         Public Sub New()
         End Sub
@@ -30,6 +32,19 @@ Namespace Global.System.Data.OleDb
                 Return Sqlite.State
             End Get
         End Property
+
+        ''' <summary>As the OLE DB provider: one open data reader at a time on a connection.</summary>
+        Friend Reader As OleDbDataReader
+
+        Friend Sub CheckNoReader()
+            If Reader IsNot Nothing AndAlso Not Reader.IsClosed Then Throw New InvalidOperationException("There is already an open DataReader associated with this Connection which must be closed first.")
+        End Sub
+
+        Public Sub Close()
+            Commands.ForEach(Sub(c) c.Dispose())
+            Commands.Clear()
+            Sqlite.Close()
+        End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
             Sqlite.Dispose()
@@ -55,22 +70,29 @@ Namespace Global.System.Data.OleDb
     Public Class OleDbCommand
         Implements IDisposable
         Private ReadOnly m_Command As SqliteCommand
+        Private ReadOnly m_Connection As OleDbConnection
         Public ReadOnly Parameters As OleDbParameterCollection
 
         Public Sub New(sSql As String, oConnection As OleDbConnection)
+            m_Connection = oConnection
             m_Command = New SqliteCommand(sSql, oConnection.Sqlite)
+            oConnection.Commands.Add(m_Command)
             Parameters = New OleDbParameterCollection(m_Command)
         End Sub
 
         Public Function ExecuteReader() As OleDbDataReader
-            Return New OleDbDataReader(m_Command.ExecuteReader())
+            m_Connection.CheckNoReader()
+            m_Connection.Reader = New OleDbDataReader(m_Command.ExecuteReader())
+            Return m_Connection.Reader
         End Function
 
         Public Function ExecuteNonQuery() As Integer
+            m_Connection.CheckNoReader()
             Return m_Command.ExecuteNonQuery()
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
+            m_Connection.Commands.Remove(m_Command)
             m_Command.Dispose()
         End Sub
     End Class
@@ -85,6 +107,16 @@ Namespace Global.System.Data.OleDb
         Public Function Read() As Boolean
             Return m_Reader.Read()
         End Function
+
+        Public Sub Close()
+            m_Reader.Close()
+        End Sub
+
+        Public ReadOnly Property IsClosed As Boolean
+            Get
+                Return m_Reader.IsClosed
+            End Get
+        End Property
 
         Default Public ReadOnly Property Item(sName As String) As Object
             Get
