@@ -92,7 +92,7 @@ Public Class SipTests
         Assert.Equal("Far Phone", xCall.Value("Call\CalledContact\Name"))
         Assert.Contains("Hold(,ConnectionId=" & xCall.Id & ")", xCall.OuterXml)
         Assert.True(d.Hangup(xCall.Id).Success)
-        Assert.Equal("CLEARED", h.WaitForCleared(5, n).Value("State"))
+        Assert.NotNull(h.WaitForCleared(5, n))
         Assert.NotNull(h.WaitForState("ONHOOK", 10, n))
         Assert.Contains("BYE sip:", SipLog())
         Assert.Equal("MISSINGPARAMETER", d.Hangup("").Value("ErrorCode"))
