@@ -13,7 +13,6 @@ Friend Class frmSelectDevice
     Implements SIPCallbackEvents
 
     Dim m_Type As String
-    Dim m_Device As String
 
     Public Function SelectDevices(ByVal sType As String, ByVal sDevice As String) As String
 
@@ -22,7 +21,6 @@ Friend Class frmSelectDevice
         ' Upper-cased so the Select Case and the type checks in Load match whatever case the
         ' caller used.
         m_Type = UCase(sType)
-        m_Device = sDevice
 
         'Translate the component
         If Not gTranslate Is Nothing Then
@@ -72,9 +70,8 @@ Err:
     End Function
 
     ''' <summary>
-    ''' Runs inside ShowDialog, after SelectDevices has set m_Type and m_Device and added the saved
-    ''' entries. If the form is shown any other way, m_Type matches no branch and no devices are
-    ''' listed.
+    ''' Runs inside ShowDialog, after SelectDevices has set m_Type and added the saved entries. If
+    ''' the form is shown any other way, m_Type matches no branch and no devices are listed.
     ''' </summary>
     Private Sub frmConfig_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
         On Error GoTo Err
