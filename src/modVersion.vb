@@ -4,11 +4,10 @@ Public Module modVersion
     Public Const Minor = 13
     Public Const Revision = 18195
     Public Function GetVersion() As String
-        Return "3.0" & "." & Minor
+        Return Major & "." & Minor
     End Function
     Public Function GetVersionFull() As String
-        ' Gives "3.0.13.18195"; uses literal "3.0", so changing Major alone changes neither
-        ' string.
-        Return "3.0" & "." & Minor & "." & Revision
+        ' Gives "3.0.13.18195".
+        Return Major & "." & Minor & "." & Revision
     End Function
 End Module
