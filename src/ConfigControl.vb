@@ -13,8 +13,8 @@ Public Class ConfigControl
 	Public m_Device As Device = Nothing
 	Dim m_Config As New dbPacket
 	Dim m_Id As String = ""
-	Dim gLocPath As String
-	Dim gLocConn As New OleDb.OleDbConnection
+	Dim m_LocPath As String
+	Dim m_LocConn As New OleDb.OleDbConnection
 	Dim m_CountryId As Integer = 0
 	Dim m_IntAccess As String = ""
 	Dim m_StdAccess As String = ""
@@ -280,7 +280,7 @@ Public Class ConfigControl
 		Dim loc As New clsLocation
 
 		loc = CType(locCountry.SelectedItem, clsLocation)
-		cmd = New OleDb.OleDbCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & loc.Id & " and not NonGeographic order by Area.Name", gLocConn)
+		cmd = New OleDb.OleDbCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & loc.Id & " and not NonGeographic order by Area.Name", m_LocConn)
 		rs = cmd.ExecuteReader
 		If rs Is Nothing Then Exit Sub
 		locArea.Enabled = False
@@ -322,17 +322,17 @@ Public Class ConfigControl
 		Dim cmd As OleDb.OleDbCommand
 		Dim rs As OleDb.OleDbDataReader
 
-		gLocPath = My.Application.Info.DirectoryPath & "\"
-		gLocConn.Close()
-		gLocConn = New OleDb.OleDbConnection
+		m_LocPath = My.Application.Info.DirectoryPath & "\"
+		m_LocConn.Close()
+		m_LocConn = New OleDb.OleDbConnection
 
 		If Environment.Is64BitProcess Then
-			gLocConn.ConnectionString = "Provider=Microsoft.Ace.Oledb.12.0;Data source=" & gLocPath & "Areas.lib"
+			m_LocConn.ConnectionString = "Provider=Microsoft.Ace.Oledb.12.0;Data source=" & m_LocPath & "Areas.lib"
 		Else
-			gLocConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & gLocPath & "Areas.lib"
+			m_LocConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & m_LocPath & "Areas.lib"
 		End If
 
-		gLocConn.Open()
+		m_LocConn.Open()
 
 		Dim sCountries As String = "*"
 		If Not m_Device.m_Branding2 Is Nothing Then sCountries = m_Device.m_Branding2.GetText("Country", "*")
@@ -348,7 +348,7 @@ Public Class ConfigControl
 			sWhere = "where " & Strings.Left(sWhere, Len(sWhere) - 4)
 		End If
 
-		cmd = New OleDb.OleDbCommand("SELECT * FROM Country " & sWhere & " order by name", gLocConn)
+		cmd = New OleDb.OleDbCommand("SELECT * FROM Country " & sWhere & " order by name", m_LocConn)
 		If Len(sWhere) > 0 Then
 			For Each sCountry As String In sCountries.Split(",")
 				cmd.Parameters.AddWithValue("?", sCountry)

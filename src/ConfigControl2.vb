@@ -7,8 +7,8 @@ Public Class ConfigControl2
     Private m_Config As dbPacket = New dbPacket
     Private m_Id As String = ""
 
-    Private gLocPath As String
-    Private gLocConn As New OleDbConnection
+    Private m_LocPath As String
+    Private m_LocConn As New OleDbConnection
 
     Class clsLocation
         Public Id As Integer

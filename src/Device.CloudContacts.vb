@@ -36,7 +36,7 @@ ErrorHandler:
         Resume Next
 SkipErrorHandler:
 
-        Dim sPassword As String = ""
+        Dim sResp As String = ""
         m_CloudUrl = m_Branding2.GetText("CloudContactsUrl", m_CloudUrl)
 
         ' Create the body to log-in
@@ -51,10 +51,9 @@ SkipErrorHandler:
         ' Cleared before logging in so CloudRequest sends no old Bearer header with the login. If
         ' login fails the key stays empty and later requests go out without authorisation.
         m_CloudKey = ""
-        ' sPassword receives the HTTP status as text, not a password; only "200" counts as a
-        ' successful login.
-        sBody = CloudRequest("access_token", sPassword, "POST", cxBody.ToJson(""))
-        If sPassword = "200" Then
+        ' Only the status "200" counts as a successful login.
+        sBody = CloudRequest("access_token", sResp, "POST", cxBody.ToJson(""))
+        If sResp = "200" Then
             ' Retrieve the key and use it on subsequent requests
             Dim cxValues As dbPacket = dbPacket.FromJson(sBody)
             m_CloudKey = cxValues.Value("access_token")

@@ -96,13 +96,13 @@ Partial Public Class Device
 
         iBookmark = 0
         ' The local call log needs the contact cache connection.
-        If gContactCache Is Nothing Then Return New UCClient.dbResult("FAILURE", "NOSESSION")
+        If m_ContactCache Is Nothing Then Return New UCClient.dbResult("FAILURE", "NOSESSION")
 
         packet = New UCClient.dbPacket("Packet")
         entities = packet.SubPacket("Entities", True)
 
         ' Newest first, so page 1 holds the most recent calls.
-        cmd = New OleDbCommand("select * from [Calls] order by start desc", gContactCache)
+        cmd = New OleDbCommand("select * from [Calls] order by start desc", m_ContactCache)
         rows = cmd.ExecuteReader
         If rows Is Nothing Then
             cmd.Dispose()

@@ -290,11 +290,11 @@ DoneError:
         If IO.File.Exists(sFile) Then
             ' The Jet 4.0 provider is 32-bit only, so a 64-bit process needs the ACE provider.
             If Environment.Is64BitProcess Then
-                gContactCache = New System.Data.OleDb.OleDbConnection("Provider=Microsoft.Ace.Oledb.12.0;Data source=" & sFile)
-                gContactCache.Open()
+                m_ContactCache = New System.Data.OleDb.OleDbConnection("Provider=Microsoft.Ace.Oledb.12.0;Data source=" & sFile)
+                m_ContactCache.Open()
             Else
-                gContactCache = New System.Data.OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & sFile)
-                gContactCache.Open()
+                m_ContactCache = New System.Data.OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & sFile)
+                m_ContactCache.Open()
             End If
         ElseIf IO.File.Exists(System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData) & "\" & sFolder & "\DeviceData.mdb") Then
             ' Copy settings into current user's Application Data folder
@@ -303,11 +303,11 @@ DoneError:
             ' Next goes on with the copy.
             Call FileCopy(System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData) & "\" & sFolder & "\DeviceData.mdb", sFile)
             If Environment.Is64BitProcess Then
-                gContactCache = New System.Data.OleDb.OleDbConnection("Provider=Microsoft.Ace.Oledb.12.0;Data source=" & sFile)
-                gContactCache.Open()
+                m_ContactCache = New System.Data.OleDb.OleDbConnection("Provider=Microsoft.Ace.Oledb.12.0;Data source=" & sFile)
+                m_ContactCache.Open()
             Else
-                gContactCache = New System.Data.OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & sFile)
-                gContactCache.Open()
+                m_ContactCache = New System.Data.OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & sFile)
+                m_ContactCache.Open()
             End If
         Else
             ' Create the data file from the built-in template
@@ -321,16 +321,16 @@ DoneError:
             fs.Write(bRes, 0, bRes.Length)
             fs.Close()
             If Environment.Is64BitProcess Then
-                gContactCache = New System.Data.OleDb.OleDbConnection("Provider=Microsoft.Ace.Oledb.12.0;Data source=" & sFile)
-                gContactCache.Open()
+                m_ContactCache = New System.Data.OleDb.OleDbConnection("Provider=Microsoft.Ace.Oledb.12.0;Data source=" & sFile)
+                m_ContactCache.Open()
             Else
-                gContactCache = New System.Data.OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & sFile)
-                gContactCache.Open()
+                m_ContactCache = New System.Data.OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & sFile)
+                m_ContactCache.Open()
             End If
         End If
 
         ' If opening left the connection closed, contacts are not loaded.
-        If gContactCache.State = ConnectionState.Closed Then Exit Sub
+        If m_ContactCache.State = ConnectionState.Closed Then Exit Sub
         If Common.Exist(System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData) & "\Contacts.dat") Then _
                         m_Contacts = UCDatabase.StringToPacket(My.Computer.FileSystem.ReadAllText(System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData) & "\Contacts.dat"))
         ' A file at m_ContactFile takes precedence over Contacts.dat. A missing or invalid packet
@@ -351,7 +351,7 @@ DoneError:
         Dim iDuration As Long
 
         iDuration = DateDiff(DateInterval.Second, CDate(xCall.Value("_LocalStart", Now())), Now())
-        If gContactCache Is Nothing Then Exit Sub
+        If m_ContactCache Is Nothing Then Exit Sub
         ' Calls lasting 2 seconds or less are neither stored nor posted. A call without
         ' _LocalStart defaults to Now, gets duration 0 and is skipped as well.
         If iDuration <= 2 Then Exit Sub
@@ -362,7 +362,7 @@ DoneError:
             ' CalledTel 25C
             ' Direction 1C
             ' Missed 1N
-            Command = New System.Data.OleDb.OleDbCommand("insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)", gContactCache)
+            Command = New System.Data.OleDb.OleDbCommand("insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)", m_ContactCache)
             ' OLE DB parameters bind by position, not by name, so they must be added in the same
             ' order as the placeholders.
             Command.Parameters.AddWithValue("@Start", t)

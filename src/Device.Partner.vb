@@ -508,7 +508,7 @@ cont:
   Private bFirstTimeAudio As Boolean = True
 
   Private bFromEvent As Boolean
-  Private mrConn As New Object
+  Private syncConnection As New Object
 
   Public Function RecordResume(ConnectionId As String) As dbResult Implements IDeviceTelephony.RecordResume
     Return New dbResult("FAILURE", "COMMANDNOTSUPPORTED")

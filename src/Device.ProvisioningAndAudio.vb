@@ -86,19 +86,19 @@ Partial Public Class Device
                     Return New UCClient.dbResult("FAILURE", "INVALIDUSER")
                 End If
 
-                Dim gXSI As String = m_Config.Value("XSI", m_Config.Value("IP"))
-                If Right("x" & gXSI, 1) = "/" Then gXSI = Left(gXSI, Len(gXSI) - 1)
+                Dim sXSI As String = m_Config.Value("XSI", m_Config.Value("IP"))
+                If Right("x" & sXSI, 1) = "/" Then sXSI = Left(sXSI, Len(sXSI) - 1)
                 If Len(sProvisioningUrl) = 0 Then
                     ' When the XSI address already contains "actions", that path segment is not
                     ' added again.
-                    If InStr(gXSI, "actions") > 0 Then
+                    If InStr(sXSI, "actions") > 0 Then
                         sProvisioningUrl = "{XSI}/v2.0/user/{user}/profile/device"
                     Else
                         sProvisioningUrl = "{XSI}/com.broadsoft.xsi-actions/v2.0/user/{user}/profile/device"
                     End If
 
                 End If
-                sProvisioningUrl = Replace(Replace(sProvisioningUrl, "{XSI}", gXSI, , , CompareMethod.Text), "{user}", m_Config.Value("User"), , , CompareMethod.Text)
+                sProvisioningUrl = Replace(Replace(sProvisioningUrl, "{XSI}", sXSI, , , CompareMethod.Text), "{user}", m_Config.Value("User"), , , CompareMethod.Text)
                 ' No scheme was given, so plain http is used.
                 If UCase(Left(sProvisioningUrl, 4)) <> "HTTP" Then
                     sProvisioningUrl = "http://" & sProvisioningUrl
@@ -236,13 +236,13 @@ EH:
         Dim spk = -1
         Dim rng = -1
         Dim j As Integer
-        Dim vol As Integer
-        Dim vol_g As Integer
+        Dim iPos As Integer
+        Dim iBestPos As Integer
         ' Static, so the last announced headset is kept across calls. Starting at "x" means the
         ' first match differs from it.
-        Static g As String = "x"
-        Dim sNewG = ""
-        vol_g = 0
+        Static sHeadset As String = "x"
+        Dim sNewHeadset = ""
+        iBestPos = 0
 
         For j = 0 To m_sdkLib.getNumOfPlayoutDevices - 1
             Dim namestr As New System.Text.StringBuilder(256)
@@ -250,31 +250,31 @@ EH:
             ' The score is the position of the device name inside the configured name, and the
             ' lowest nonzero position wins. For example, with "Headset Earphone", a device named
             ' "Headset" scores 1 and one named "Earphone" scores 9, so "Headset" is chosen.
-            vol = InStr(m_SpeakerName, NiceDevice(namestr.ToString), CompareMethod.Text)
-            If vol = 0 Then Continue For
-            If vol_g = 0 Or vol < vol_g Then
+            iPos = InStr(m_SpeakerName, NiceDevice(namestr.ToString), CompareMethod.Text)
+            If iPos = 0 Then Continue For
+            If iBestPos = 0 Or iPos < iBestPos Then
                 spk = j
-                vol_g = vol
+                iBestPos = iPos
             End If
         Next
-        vol_g = 0
+        iBestPos = 0
         For j = 0 To m_sdkLib.getNumOfRecordingDevices - 1
             Dim namestr As New System.Text.StringBuilder(256)
             If m_sdkLib.getRecordingDeviceName(j, namestr, 256) <> 0 Then Continue For
-            vol = InStr(m_MicrophoneName, NiceDevice(namestr.ToString), CompareMethod.Text)
-            If vol = 0 Then Continue For
-            If vol_g = 0 Or vol < vol_g Then
+            iPos = InStr(m_MicrophoneName, NiceDevice(namestr.ToString), CompareMethod.Text)
+            If iPos = 0 Then Continue For
+            If iBestPos = 0 Or iPos < iBestPos Then
                 mic = j
-                vol_g = vol
-                sNewG = namestr.ToString
+                iBestPos = iPos
+                sNewHeadset = namestr.ToString
             End If
         Next
 
-        If Not bFirstTimeAudio And vol_g > 0 Then
-            If sNewG <> g Then
-                PostEventInfo(QT("New headset selected:", False, "", "") & " " & vbNewLine & sNewG)
+        If Not bFirstTimeAudio And iBestPos > 0 Then
+            If sNewHeadset <> sHeadset Then
+                PostEventInfo(QT("New headset selected:", False, "", "") & " " & vbNewLine & sNewHeadset)
             End If
-            g = sNewG
+            sHeadset = sNewHeadset
         End If
 
 
@@ -282,28 +282,28 @@ EH:
         Dim rtc = m_sdkLib.setAudioDeviceId(mic, spk)
 
         ' Default to system as specified 
-        vol_g = 0
+        iBestPos = 0
         ' SDK and WaveOut device indexes are numbered separately, so spk is searched for again in
         ' WaveOut numbering; with no match it is -1, the default output device.
         spk = -1
         For j = 0 To NAudio.Wave.WaveOut.DeviceCount - 1
             Dim info As NAudio.Wave.WaveOutCapabilities = NAudio.Wave.WaveOut.GetCapabilities(j)
-            vol = InStr(m_SpeakerName, NiceDevice(info.ProductName.ToString), CompareMethod.Text)
-            If vol = 0 Then Continue For
-            If vol_g = 0 Or vol < vol_g Then
+            iPos = InStr(m_SpeakerName, NiceDevice(info.ProductName.ToString), CompareMethod.Text)
+            If iPos = 0 Then Continue For
+            If iBestPos = 0 Or iPos < iBestPos Then
                 spk = j
-                vol_g = vol
+                iBestPos = iPos
             End If
         Next
 
-        vol_g = 0
+        iBestPos = 0
         For j = 0 To NAudio.Wave.WaveOut.DeviceCount - 1
             Dim info As NAudio.Wave.WaveOutCapabilities = NAudio.Wave.WaveOut.GetCapabilities(j)
-            vol = InStr(m_RingerName, info.ProductName.ToString, CompareMethod.Text)
-            If vol = 0 Then Continue For
-            If vol_g = 0 Or vol < vol_g Then
+            iPos = InStr(m_RingerName, info.ProductName.ToString, CompareMethod.Text)
+            If iPos = 0 Then Continue For
+            If iBestPos = 0 Or iPos < iBestPos Then
                 rng = j
-                vol_g = vol
+                iBestPos = iPos
             End If
         Next
         ' If no ringer matches, rng stays -1, which NAudio treats as the default output device.

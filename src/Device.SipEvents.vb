@@ -557,11 +557,11 @@ ErrProc:
 		On Error GoTo ErrProc
 
 		Dim dbConnection As New dbPacket
-		Dim sConactId As String = ""
+		Dim sContactId As String = ""
 
 		' Callbacks can arrive on different SDK threads; the lock serialises posts so tone ids and
 		' events stay in step.
-		SyncLock mrConn
+		SyncLock syncConnection
 
 			sCaller = GetTel(sCaller)
 			sCalled = GetTel(sCalled)
@@ -586,11 +586,11 @@ ErrProc:
 
 			If sCaller IsNot Nothing Then
 				dbConnection.Value("Call\CallerContact\Tel") = sCaller
-				' sConactId is filled by GetName and read straight after it, because the called
+				' sContactId is filled by GetName and read straight after it, because the called
 				' lookup reuses the same variable.
-				dbConnection.Value("Call\CallerContact\Name") = GetName(HostId, "Caller", sCaller, sCallerName, sConactId)
-				dbConnection.Value("Call\CallerContact\ForeignId") = sConactId
-				If Len(sConactId) > 0 Then dbConnection.Value("Call\CallerContact\ClassType") = "CI"
+				dbConnection.Value("Call\CallerContact\Name") = GetName(HostId, "Caller", sCaller, sCallerName, sContactId)
+				dbConnection.Value("Call\CallerContact\ForeignId") = sContactId
+				If Len(sContactId) > 0 Then dbConnection.Value("Call\CallerContact\ClassType") = "CI"
 				FirstAddContact(dbConnection, "Caller")
 				If IsTrue(dbConnection.Value("Call\CallerContact\External")) Then dbConnection.Value("Call\External") = "1"
 			End If
@@ -600,9 +600,9 @@ ErrProc:
 				' For example, trunk "9" turns "9012345" into "012345".
 				If Left(sCalled, Len(m_TrunkAccess)) = m_TrunkAccess AndAlso m_TrunkAccess <> m_StdAccess Then sCalled = Mid(sCalled, Len(m_TrunkAccess) + 1)
 				dbConnection.Value("Call\CalledContact\Tel") = sCalled
-				dbConnection.Value("Call\CalledContact\Name") = GetName(HostId, "Called", sCalled, sCalledName, sConactId)
-				dbConnection.Value("Call\CalledContact\ForeignId") = sConactId
-				If Len(sConactId) > 0 Then dbConnection.Value("Call\CalledContact\ClassType") = "CI"
+				dbConnection.Value("Call\CalledContact\Name") = GetName(HostId, "Called", sCalled, sCalledName, sContactId)
+				dbConnection.Value("Call\CalledContact\ForeignId") = sContactId
+				If Len(sContactId) > 0 Then dbConnection.Value("Call\CalledContact\ClassType") = "CI"
 				FirstAddContact(dbConnection, "Called")
 				If IsTrue(dbConnection.Value("Call\CalledContact\External")) Then dbConnection.Value("Call\External") = "1"
 			End If

@@ -42,7 +42,7 @@ Partial Public Class Device
 
     Friend m_Branding As IBranding
     Friend m_Branding2 As IBranding
-    Private gContactCache As OleDbConnection
+    Private m_ContactCache As OleDbConnection
     Private m_LocationId As Long
     Private m_Contacts As dbPacket
     Private m_OverlayCode As String

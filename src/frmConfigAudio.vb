@@ -10,7 +10,7 @@ Friend Class frmConfigAudio
     ''' <summary>
     ''' Loading the Config form
     ''' </summary>
-    Private Sub frmConfig_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
+    Private Sub frmConfigAudio_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
         ' Any failing step is reported through DealError. Resume Next then continues with the
         ' statement after it, so the form still opens, possibly with lists only partly filled.
         On Error GoTo ErrorHandler

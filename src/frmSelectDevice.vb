@@ -73,7 +73,7 @@ Err:
     ''' Runs inside ShowDialog, after SelectDevices has set m_Type and added the saved entries. If
     ''' the form is shown any other way, m_Type matches no branch and no devices are listed.
     ''' </summary>
-    Private Sub frmConfig_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
+    Private Sub frmSelectDevice_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
         On Error GoTo Err
 
         ' A separate SDK instance is created only to enumerate devices, and it is released at the
@@ -182,27 +182,27 @@ Err:
     End Sub
 
     Private Sub btnUp_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnUp.Click
-        Dim nDir As Integer
+        Dim nIndex As Integer
         Dim nChk As Integer
 
         On Error GoTo Err
 
         With lstDevices
-            nDir = .SelectedIndex
+            nIndex = .SelectedIndex
             ' Removing and reinserting the item loses its check mark, so the state is kept as a
             ' number first. CInt(True) is -1 and CInt(False) is 0, and Math.Abs turns them into 1
             ' and 0, which are CheckState.Checked and CheckState.Unchecked.
-            nChk = CInt(.GetItemChecked(nDir))
+            nChk = CInt(.GetItemChecked(nIndex))
             Dim sVal As String = .SelectedItem
             .Items.Remove(.SelectedItem)
             ' For an item at 2, removing it and inserting at 1 moves it one place higher. btnUp is
             ' only enabled above index 0, so this index stays non-negative.
-            nDir = nDir - 1
-            .Items.Insert(nDir, sVal)
-            .SetItemCheckState(nDir, Math.Abs(nChk))
+            nIndex = nIndex - 1
+            .Items.Insert(nIndex, sVal)
+            .SetItemCheckState(nIndex, Math.Abs(nChk))
             ' Selecting the moved item raises SelectedIndexChanged, which enables or disables the
             ' arrows for its new place.
-            .SelectedIndex = nDir
+            .SelectedIndex = nIndex
         End With
 
         Exit Sub
@@ -211,23 +211,23 @@ Err:
     End Sub
 
     Private Sub btnDown_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnDown.Click
-        Dim nDir As Integer
+        Dim nIndex As Integer
         Dim nChk As Integer
 
         On Error GoTo Err
 
         With lstDevices
-            nDir = .SelectedIndex
-            nChk = CInt(.GetItemChecked(nDir))
+            nIndex = .SelectedIndex
+            nChk = CInt(.GetItemChecked(nIndex))
             Dim sVal As String = .SelectedItem
             ' The target index is taken from the old position before the removal. For an item at 2
             ' in a list of 5, removing it leaves 4 items, and inserting at 3 puts it one place
             ' lower.
-            nDir = nDir + 1
+            nIndex = nIndex + 1
             .Items.Remove(.SelectedItem)
-            .Items.Insert(nDir, sVal)
-            .SetItemCheckState(nDir, Math.Abs(nChk))
-            .SelectedIndex = nDir
+            .Items.Insert(nIndex, sVal)
+            .SetItemCheckState(nIndex, Math.Abs(nChk))
+            .SelectedIndex = nIndex
         End With
 
         Exit Sub
