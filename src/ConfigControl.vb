@@ -265,14 +265,14 @@ Public Class ConfigControl
 	Private Sub locCountry_SelectedValueChanged(sender As Object, e As EventArgs) Handles locCountry.SelectedValueChanged
 		On Error GoTo trap
 		
-		BeginInvoke(New Delegate_locCountry_SelectedValueChanged2(AddressOf locCountry_SelectedValueChanged2))
+		BeginInvoke(New Delegate_FillAreas(AddressOf FillAreas))
 		
 	trap:
 		If Err.Number Then DealError(Err.Description & "  @  locCountry_SelectedValueChanged") : Resume Next
 	End Sub
 
-	Delegate Sub Delegate_locCountry_SelectedValueChanged2()
-	Public Sub locCountry_SelectedValueChanged2()
+	Delegate Sub Delegate_FillAreas()
+	Public Sub FillAreas()
 		On Error GoTo trap
 
 		Dim cmd As OleDb.OleDbCommand
@@ -313,7 +313,7 @@ Public Class ConfigControl
 		lLocArea.Visible = locArea.Items.Count > 1
 
 	trap:
-		If Err.Number Then DealError(Err.Description & "  @  locCountry_SelectedValueChanged2") : Resume Next
+		If Err.Number Then DealError(Err.Description & "  @  FillAreas") : Resume Next
 	End Sub
 
 	Public Sub InitLocation()

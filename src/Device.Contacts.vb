@@ -69,7 +69,7 @@ Partial Public Class Device
                         If tel.Valid Then
                             entity.Value("CallerContact\Name") = tel.Value("Name")
                         End If
-                        res = Search1("Contact", New UCClient.dbFilter("Telephone", entity.Value("CallHistory\CallerTel")))
+                        res = LocalSearch("Contact", New UCClient.dbFilter("Telephone", entity.Value("CallHistory\CallerTel")))
                         If res.Success Then
                             entity.Value("CallerContact\Name") = res.FirstEntity.Value("DisplayName")
                             entity.Value("CallerContact\ForeignId") = res.FirstEntity.Id
@@ -80,7 +80,7 @@ Partial Public Class Device
                         If tel.Valid Then
                             entity.Value("CalledContact\Name") = tel.Value("Name")
                         End If
-                        res = Search1("Contact", New UCClient.dbFilter("Telephone", entity.Value("CallHistory\CalledTel")))
+                        res = LocalSearch("Contact", New UCClient.dbFilter("Telephone", entity.Value("CallHistory\CalledTel")))
                         If res.Success Then
                             entity.Value("CalledContact\Name") = res.FirstEntity.Value("DisplayName")
                             entity.Value("CalledContact\ForeignId") = res.FirstEntity.Id
@@ -132,7 +132,7 @@ Partial Public Class Device
             entity.Value("CallHistory\CallerTel") = rows("CallerTel")
             tel = m_Directory.SubPacket("Dev" & rows("CallerTel"))
             entity.Value("CallerContact\Name") = tel.Value("Name")
-            res = Search1("Contact", New UCClient.dbFilter("Telephone", rows("CallerTel")))
+            res = LocalSearch("Contact", New UCClient.dbFilter("Telephone", rows("CallerTel")))
             If res.Success Then
                 entity.Value("CallerContact\Name") = res.FirstEntity.Value("DisplayName")
                 entity.Value("CallerContact\ForeignId") = res.FirstEntity.Id
@@ -141,7 +141,7 @@ Partial Public Class Device
             entity.Value("CallHistory\CalledTel") = rows("CalledTel")
             tel = m_Directory.SubPacket("Dev" & rows("CalledTel"))
             entity.Value("CalledContact\Name") = tel.Value("Name")
-            res = Search1("Contact", New UCClient.dbFilter("Telephone", rows("CalledTel")))
+            res = LocalSearch("Contact", New UCClient.dbFilter("Telephone", rows("CalledTel")))
             If res.Success Then
                 entity.Value("CalledContact\Name") = res.FirstEntity.Value("DisplayName")
                 entity.Value("CalledContact\ForeignId") = res.FirstEntity.Id
@@ -215,7 +215,7 @@ err_:
     ''' Searches the local address book by id, words or telephone, or the cloud one when m_Cloud is
     ''' set.
     ''' </summary>
-    Private Function Search1(ByVal sType As String, ByVal Filter As UCClient.dbPacket) As UCClient.dbResult
+    Private Function LocalSearch(ByVal sType As String, ByVal Filter As UCClient.dbPacket) As UCClient.dbResult
         On Error GoTo err_
 
         If m_Cloud Then
@@ -275,7 +275,7 @@ err_:
             If Len(sTel) > 0 Then
                 ' The number must match a whole entry between commas, so "5678" matches ",5678,"
                 ' but not ",15678,". It is compared as given, so it has to be in the same
-                ' DigitsOnly form that Save1 stores.
+                ' DigitsOnly form that LocalSave stores.
                 If InStr(cElement.Value("TelSearch"), "," & sTel & ",", CompareMethod.Text) = 0 Then
                     Continue For
                 End If
@@ -301,11 +301,11 @@ err_:
 
         Exit Function
 err_:
-        DealError(Err.Description & "  @  Search1")
+        DealError(Err.Description & "  @  LocalSearch")
         Resume Next
     End Function
 
-    Private Function Delete1(ByVal sType As String, ByVal sEntityId As String) As UCClient.dbResult
+    Private Function LocalDelete(ByVal sType As String, ByVal sEntityId As String) As UCClient.dbResult
         On Error GoTo err_
 
         If m_Cloud Then
@@ -323,11 +323,11 @@ err_:
 
         Exit Function
 err_:
-        DealError(Err.Description & " @ Delete1")
+        DealError(Err.Description & " @ LocalDelete")
         Resume Next
     End Function
 
-    Private Function DoAction1(ByVal sAction As String, ByVal sContactId As String, ByVal xValues As UCClient.dbPacket) As UCClient.dbResult
+    Private Function LocalDoAction(ByVal sAction As String, ByVal sContactId As String, ByVal xValues As UCClient.dbPacket) As UCClient.dbResult
         On Error GoTo err_
         Dim frm As New frmContact
         Dim sTel As String
@@ -355,8 +355,8 @@ err_:
                     End If
                 End If
             Case Else
-                ' Unknown actions go to DoAction1Custom, whereas FirstDoAction rejects them.
-                Return DoAction1Custom(sAction, sContactId, xValues)
+                ' Unknown actions go to DoActionCustom, whereas FirstDoAction rejects them.
+                Return DoActionCustom(sAction, sContactId, xValues)
         End Select
 
         frm.Show()
@@ -369,7 +369,7 @@ err_:
 
         Exit Function
 err_:
-        DealError(Err.Description & " @ DoAction1")
+        DealError(Err.Description & " @ LocalDoAction")
         Resume Next
     End Function
 
@@ -377,7 +377,7 @@ err_:
     ''' Stores a contact with search fields rebuilt from its telephones, name, company, address and
     ''' notes.
     ''' </summary>
-    Private Function Save1(ByVal sType As String, ByVal sEntityId As String, ByVal xValues As UCClient.dbPacket)
+    Private Function LocalSave(ByVal sType As String, ByVal sEntityId As String, ByVal xValues As UCClient.dbPacket)
         On Error GoTo err_
         Dim sTel As String
         Dim cElement As UCClient.dbPacket
@@ -390,7 +390,7 @@ err_:
             Return CloudSave(sType, sEntityId, xValues)
         End If
 
-        ' TelSearch starts and ends with a comma so Search1 can match whole numbers. Numbers
+        ' TelSearch starts and ends with a comma so LocalSearch can match whole numbers. Numbers
         ' "0123" and "456" give ",0123,456,", and a contact with no telephones gives ",".
         sTel = ","
         For Each cElement In xValues.SubPacket("Telephone").SubPackets
@@ -426,11 +426,11 @@ err_:
 
         Exit Function
 err_:
-        DealError(Err.Description & " @ Save1")
+        DealError(Err.Description & " @ LocalSave")
         Resume Next
     End Function
 
-    Private Function GetContactData1(ByVal sType As String, ByVal sContactId As String) As UCClient.dbResult
+    Private Function LocalGetContactData(ByVal sType As String, ByVal sContactId As String) As UCClient.dbResult
         On Error GoTo err_
         Dim Packet As UCClient.dbPacket
 
@@ -449,7 +449,7 @@ err_:
 
         Exit Function
 err_:
-        DealError(Err.Description & " @ GetContactData1")
+        DealError(Err.Description & " @ LocalGetContactData")
         Resume Next
     End Function
 
@@ -457,7 +457,7 @@ err_:
     ''' Fills Call\&lt;type&gt;Contact with the number, name and, for long numbers, location of one
     ''' call party.
     ''' </summary>
-    Private Sub AddContact1(ByVal xPacket As UCClient.dbPacket, ByVal sType As String)
+    Private Sub LocalAddContact(ByVal xPacket As UCClient.dbPacket, ByVal sType As String)
         On Error GoTo err_
         Dim sTel As String
         Dim sName As String
@@ -493,13 +493,13 @@ err_:
 
         Exit Sub
 err_:
-        DealError(Err.Description & " @ AddContact1")
+        DealError(Err.Description & " @ LocalAddContact")
         Resume Next
     End Sub
 
     ''' <summary>
-    ''' Like AddContact1, but also uses directory names and departments and remembers names seen for
-    ''' a number.
+    ''' Like LocalAddContact, but also uses directory names and departments and remembers names seen
+    ''' for a number.
     ''' </summary>
     Public Sub FirstAddContact(ByVal xPacket As UCClient.dbPacket, ByVal sType As String)
         On Error GoTo err_
@@ -534,8 +534,8 @@ err_:
             End If
         End If
 
-        ' Only digits are counted here, whereas AddContact1 compares the raw length including "+"
-        ' and separators.
+        ' Only digits are counted here, whereas LocalAddContact compares the raw length including
+        ' "+" and separators.
         If Len(DigitsOnly(sTel, False)) > m_MaxExtLength Then
             ' Numbers starting with * or # and addresses containing @ are not marked external,
             ' even when they have more digits than an extension.

@@ -199,7 +199,7 @@ cont:
     End If
 
     ' The local search is used only when no linked service is set.
-    Return Search1(sType, Filter)
+    Return LocalSearch(sType, Filter)
 
   End Function
 
@@ -215,7 +215,7 @@ cont:
       Return m_DevUc.Delete(sType, sEntityId)
     End If
 
-    Return Delete1(sType, sEntityId)
+    Return LocalDelete(sType, sEntityId)
   End Function
 
 
@@ -231,7 +231,7 @@ cont:
       Return m_DevUc.Save(sType, sEntityId, xValues)
     End If
 
-    Return Save1(sType, sEntityId, xValues)
+    Return LocalSave(sType, sEntityId, xValues)
   End Function
 
 
@@ -329,7 +329,7 @@ cont:
       Return m_DevUc.DoAction(sAction, sContactId, xValues)
     End If
 
-    Return DoAction1(sAction, sContactId, xValues)
+    Return LocalDoAction(sAction, sContactId, xValues)
   End Function
 
 
@@ -338,7 +338,7 @@ cont:
       Return m_DevUc.GetContactData(sType, sContactId)
     End If
 
-    Return GetContactData1(sType, sContactId)
+    Return LocalGetContactData(sType, sContactId)
   End Function
 
 
@@ -526,7 +526,7 @@ cont:
   ''' This always returns COMMANDNOTSUPPORTED. Errors are logged with the action name and recorded
   ''' in m_Error rather than sent to DealError.
   ''' </summary>
-  Public Function DoAction1Custom(sAction As String, sContactId As String, xValues As dbPacket) As dbResult
+  Public Function DoActionCustom(sAction As String, sContactId As String, xValues As dbPacket) As dbResult
     On Error GoTo eh
     GoTo cont
 eh:

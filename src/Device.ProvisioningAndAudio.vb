@@ -49,13 +49,13 @@ Partial Public Class Device
 
                 Dim url = m_Branding2.GetText("ProvisioningUrl", "https://" & m_Config.Value("Ip", ""))
                 AppendLog("Provisioning", "")
-                Dim Packet = GetRequest2(url & "/gettoken", "POST", "{""username"":" & JsonConvert.ToString(m_Config.Value("User", "")) & ", ""password"":" & JsonConvert.ToString(UCClient.Common.DecodeText(m_Config.Value("Password", ""))) & "}")
+                Dim Packet = JsonRequest(url & "/gettoken", "POST", "{""username"":" & JsonConvert.ToString(m_Config.Value("User", "")) & ", ""password"":" & JsonConvert.ToString(UCClient.Common.DecodeText(m_Config.Value("Password", ""))) & "}")
                 Dim token = Packet.Value("token")
                 Dim Packet2 As New UCClient.dbPacket
                 ' Without a token no second request is sent, and the empty packet goes on to the
                 ' Valid check.
                 If Len(token) > 0 Then
-                    Packet2 = GetRequest2(url & "/getsipcredentials", "POST", "{""token"":""" & token & """}")
+                    Packet2 = JsonRequest(url & "/getsipcredentials", "POST", "{""token"":""" & token & """}")
                 End If
 
                 If Not Packet2.Valid Then

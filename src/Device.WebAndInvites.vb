@@ -68,7 +68,7 @@ errorhandler:
         Resume Next
     End Function
 
-    Public Function GetRequest2(ByVal sUrl As String, ByVal sMethod As String, ByVal sData As String) As dbPacket
+    Public Function JsonRequest(ByVal sUrl As String, ByVal sMethod As String, ByVal sData As String) As dbPacket
         Dim sErrorMessage As String = ""
         On Error GoTo errorhandler
 
@@ -117,7 +117,7 @@ errorhandler:
         Return oData
 errorhandler:
         sErrorMessage = Err.Description
-        Common.DealError(sErrorMessage & " @ GetRequest2")
+        Common.DealError(sErrorMessage & " @ JsonRequest")
         Resume Next
     End Function
 
