@@ -118,7 +118,7 @@ DoneError:
             ' in and "Location:" is removed.
             Return Replace(Replace(Replace(sText, "<1>", sP1), "<2>", sP2), "Location:", "")
         Else
-            Return m_Translate.Translate(sText, bAccelerator, CType(sP1, String), CType(sP2, String))
+            Return m_Translate.Translate(sText, bAccelerator, sP1, sP2)
         End If
 
 DoneError:

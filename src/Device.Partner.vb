@@ -274,8 +274,6 @@ cont:
   ''' MATCH, "1234" gives EXTENSION, "0123456" gives MATCH.
   ''' </summary>
   Public Function ValidateDestination(sDestination As String, bStyleOnly As Boolean) As ValidationResult Implements IDevice.ValidateDestination
-    Dim bool As Boolean
-
     On Error GoTo eh
     GoTo cont
 eh:
@@ -287,19 +285,15 @@ cont:
       Return m_DevUc.ValidateDestination(sDestination, bStyleOnly)
     End If
 
-    bool = True
-    If bool Or bStyleOnly Then
-
-      If Len(sDestination) = 0 Then Return ValidationResult.NOTHING
-      If InStr(sDestination, "@") > 0 Then Return ValidationResult.MATCH
-      If DigitsOnly(sDestination, False) = sDestination Then
-        ' Only all-digit strings of 3 to 5 characters count as extensions.
-        If Len(sDestination) > 2 And Len(sDestination) < 6 Then Return ValidationResult.EXTENSION
-        Return ValidationResult.MATCH
-
-      End If
+    If Len(sDestination) = 0 Then Return ValidationResult.NOTHING
+    If InStr(sDestination, "@") > 0 Then Return ValidationResult.MATCH
+    If DigitsOnly(sDestination, False) = sDestination Then
+      ' Only all-digit strings of 3 to 5 characters count as extensions.
+      If Len(sDestination) > 2 And Len(sDestination) < 6 Then Return ValidationResult.EXTENSION
       Return ValidationResult.MATCH
+
     End If
+    Return ValidationResult.MATCH
 
   End Function
 
@@ -597,13 +591,13 @@ cont:
 
 
       Case "READY"
-        m_Display = DirectCast(m_DevUc, IComponent).GetProperty("Equipment.ShortName")
-        m_DisplayName = DirectCast(m_DevUc, IComponent).GetProperty("Equipment.Name")
+        m_Display = m_DevUc.GetProperty("Equipment.ShortName")
+        m_DisplayName = m_DevUc.GetProperty("Equipment.Name")
         ' With no short name from the linked service, the local extension is used as the display
         ' name.
         If Len(m_Display) = 0 Then m_Display = m_Extension
 
-        Dim iId As Integer = DirectCast(m_DevUc, IComponent).GetProperty("Equipment.LocationId")
+        Dim iId As Integer = m_DevUc.GetProperty("Equipment.LocationId")
 
         m_LocationId = iId
         ' The location id is registered with Areas before it is written into the configuration
@@ -611,7 +605,7 @@ cont:
         Areas.AddLocation(m_LocationId)
         m_Config.Value("LocationAreaId") = m_LocationId
 
-        Dim Loc As dbPacket = DirectCast(m_DevUc, IComponent).GetProperty("Location")
+        Dim Loc As dbPacket = m_DevUc.GetProperty("Location")
         If Not Loc Is Nothing Then
 
           ' A missing country or area value overwrites the "00" and "0" defaults with an empty

@@ -279,7 +279,7 @@ EH:
 
 
         ' mic and spk are still -1 here when no SDK device matched.
-        Dim rtc = m_sdkLib.setAudioDeviceId(mic, spk)
+        m_sdkLib.setAudioDeviceId(mic, spk)
 
         ' Default to system as specified 
         iBestPos = 0
@@ -352,7 +352,7 @@ EH:
         ' This strips numeric prefixes from "40- " down to "1- ", e.g. "3- USB Headset" becomes "USB
         ' Headset", and "11- USB Headset" too.
         For i As Integer = 40 To 1 Step -1
-            If InStr(sName, CStr(i) & "- ", CompareMethod.Binary) > 0 Then sName = Replace(sName, CStr(i) & "- ", "", , , CompareMethod.Binary)
+            If InStr(sName, i & "- ", CompareMethod.Binary) > 0 Then sName = Replace(sName, i & "- ", "", , , CompareMethod.Binary)
         Next
         Return sName
     End Function

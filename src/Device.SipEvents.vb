@@ -197,8 +197,6 @@ ErrProc:
 		' DIALING from our own display name.
 		iNewId = m_sdkLib.acceptRefer(referId, referSipMessage.ToString)
 		If iNewId > 0 Then
-			Dim dbResponse As dbPacket = New dbPacket
-			dbResponse.Value("CallId") = iNewId
 			PostConnection(iNewId, "DIALING", m_Display, "", GetTel([to]), "")
 		End If
 
@@ -482,8 +480,6 @@ ErrProc:
 
 	Public Function onWaitingVoiceMessage(ByVal callbackIndex As Integer, ByVal callbackObject As Integer, ByVal messageAccount As String, ByVal urgentNewMessageCount As Integer, ByVal urgentOldMessageCount As Integer, ByVal newMessageCount As Integer, ByVal oldMessageCount As Integer) As Integer Implements PortSIP.SIPCallbackEvents.onWaitingVoiceMessage
 		On Error GoTo ErrProc
-
-		Dim dbValues As New dbValues
 
 		' The new count, urgent ones included, drives the indicator: 0 gives "OFF", 3 gives 3.
 		m_LocalData.Value("MessageState") = IIf(newMessageCount = 0, "OFF", newMessageCount)

@@ -43,7 +43,7 @@ Partial Public Class Device
         vResponse = vHttp.GetResponse()
         If vResponse Is Nothing Then Return New dbPacket
         If vResponse.StatusCode = HttpStatusCode.Found Then
-            vHttp = HttpWebRequest.Create(CStr(vResponse.Headers("Location")))
+            vHttp = HttpWebRequest.Create(vResponse.Headers("Location"))
             vResponse.Close()
             vHttp.Method = "GET"
             vHttp.Credentials = oCredentials
@@ -61,8 +61,7 @@ Partial Public Class Device
         vReader.Close()
         vStream.Close()
         vResponse.Close()
-        Dim oPacket As dbPacket = UCDatabase.StringToPacket(vString)
-        Return oPacket
+        Return UCDatabase.StringToPacket(vString)
 errorhandler:
         Common.DealError(Err.Description & "  @  devSIP.GetRequest")
         Resume Next
@@ -130,9 +129,7 @@ errorhandler:
             ' A WebException will be thrown if a non 2XX
             ' status code is returned.  Catch it here and
             ' grab the response object from the exception.
-            Dim err As WebException = ex
-
-            resp = err.Response
+            resp = ex.Response
         Catch ex As Exception
         End Try
 
@@ -142,8 +139,7 @@ errorhandler:
     Public Function JsonToPacket(ByVal sJson As String) As dbPacket
         On Error GoTo errorhandler
         Dim xmlDoc As XmlDocument = JsonConvert.DeserializeXmlNode(sJson, "Packet")
-        Dim oPacket As New dbPacket(xmlDoc.DocumentElement)
-        Return oPacket
+        Return New dbPacket(xmlDoc.DocumentElement)
 errorhandler:
         Common.DealError(Err.Description & "  @  JsonToPacket")
         Resume Next
@@ -439,7 +435,6 @@ errorhandler:
     Public Function onInviteFailure(callbackIndex As Integer, callbackObject As Integer, sessionId As Integer, reason As String, code As Integer, sipMessage As StringBuilder) As Integer Implements PortSIP.SIPCallbackEvents.onInviteFailure
         On Error GoTo errorhandler
 
-        Dim vConnection As Connection = GetConnection(sessionId, "")
         If code = "486" Then
             PostConnection(sessionId, "BUSY")
             PlayBusy(sessionId)
