@@ -13,12 +13,12 @@ Partial Public Class Device
     Implements PortSIP.SIPCallbackEvents
 
     Public Function ExternalNo(sDest As String) As String
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         DealError(Err.Description & "  @  ExternalNo")
         Resume Next
-L1:
+SkipErrorHandler:
         ' Only numbers with more digits than the longest extension are rewritten. Codes starting
         ' with "*" or "#" are left untouched. Any runtime error is logged and execution resumes at
         ' the next statement, so a failing step is skipped and the rest still runs.
@@ -172,13 +172,13 @@ L1:
 
     Public Function Feature(sCode As String, sState As String) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.Feature
         Dim sErr As String = ""
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         sErr = Err.Description
         DealError(sErr & " @ devSIP.Feature(" & sCode & ")")
         Resume Next
-L1:
+SkipErrorHandler:
         ' A linked server device, when present, handles feature codes. Otherwise the code is
         ' dialed here as a call.
         If m_DevUc IsNot Nothing Then
@@ -202,12 +202,12 @@ L1:
     End Function
 
     Public Function AgentLogin(sAgent As String, sGroup As String, sPassword As String) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.AgentLogin
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         DealError(Err.Description & " @ AgentLogin(" & sAgent & ")")
         Resume Next
-L1:
+SkipErrorHandler:
         If m_DevUc IsNot Nothing Then
             Return m_DevUc.AgentLogin(sAgent, sGroup, sPassword)
         End If
@@ -215,22 +215,22 @@ L1:
     End Function
 
     Public Function AgentChangeState(sAgent As String, sState As String) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.AgentChangeState
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         DealError(Err.Description & " @ AgentChangeState(" & sAgent & ")")
         Resume Next
-L1:
+SkipErrorHandler:
         Return New UCClient.dbResult("FAILURE", "COMMANDNOTSUPPORTED")
     End Function
 
     Public Function AgentLogout(sAgent As String, sGroup As String) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.AgentLogout
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         DealError(Err.Description & " @ AgentLogout(" & sAgent & ")")
         Resume Next
-L1:
+SkipErrorHandler:
         If m_DevUc IsNot Nothing Then
             Return m_DevUc.AgentLogout(sAgent, sGroup)
         End If
@@ -238,12 +238,12 @@ L1:
     End Function
 
     Public Function Pickup(sNumber As String) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.Pickup
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         DealError(Err.Description & " @ Pickup(" & sNumber & ")")
         Resume Next
-L1:
+SkipErrorHandler:
         ' A configured pickup code takes precedence over the linked device. The picked-up party is
         ' posted as the caller.
         If Len(m_PickupCode) > 0 Then
@@ -265,12 +265,12 @@ L1:
     End Function
 
     Public Function Answer(ConnectionId As String) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.Answer
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         DealError(Err.Description & " @ Answer")
         Resume Next
-L1:
+SkipErrorHandler:
         AddSipLog("Answer: " & ConnectionId)
         If Len(ConnectionId) = 0 Then
             Return New UCClient.dbResult("FAILURE", "MISSINGPARAMETER")
@@ -312,12 +312,12 @@ L1:
     End Function
 
     Public Function Hangup(ConnectionId As String) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.Hangup
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         DealError(Err.Description & " @ Hangup")
         Resume Next
-L1:
+SkipErrorHandler:
         If Len(ConnectionId) = 0 Then
             Return New UCClient.dbResult("FAILURE", "MISSINGPARAMETER")
         End If
@@ -338,12 +338,12 @@ L1:
     End Function
 
     Public Function Hold(ConnectionId As String) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.Hold
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         DealError(Err.Description & " @ Hold")
         Resume Next
-L1:
+SkipErrorHandler:
         If Len(ConnectionId) = 0 Then
             Return New UCClient.dbResult("FAILURE", "MISSINGPARAMETER")
         End If
@@ -364,12 +364,12 @@ L1:
     End Function
 
     Public Function Unhold(ConnectionId As String) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.Unhold
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         DealError(Err.Description & " @ Unhold")
         Resume Next
-L1:
+SkipErrorHandler:
         If Len(ConnectionId) = 0 Then
             Return New UCClient.dbResult("FAILURE", "MISSINGPARAMETER")
         End If
@@ -400,12 +400,12 @@ L1:
     End Function
 
     Public Function TransferBlind(ConnectionId As String, sDest As String) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.TransferBlind
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         DealError(Err.Description & " @ TransferBlind(" & sDest & ")")
         Resume Next
-L1:
+SkipErrorHandler:
         If Len(ConnectionId) = 0 Then
             Return New UCClient.dbResult("FAILURE", "MISSINGPARAMETER")
         End If
@@ -453,12 +453,12 @@ L1:
 
     Private Sub DelayedTransfer(state As Object)
 
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         DealError(Err.Description & " @ DelayedTransfer")
         Resume Next
-L1:
+SkipErrorHandler:
         ' The pause gives the consult call time to progress before TransferComplete inspects its
         ' state. state holds {held connection id, consult connection id}, and & "" turns Nothing
         ' into "".
@@ -468,12 +468,12 @@ L1:
     End Sub
 
     Public Function Deflect(ConnectionId As String, Number As String) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.Deflect
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         DealError(Err.Description & " @ Deflect(" & Number & ")")
         Resume Next
-L1:
+SkipErrorHandler:
         ' When a linked device is present and this device cannot deflect, the request goes to the
         ' linked device with "*" as the connection id.
         If m_DevUc IsNot Nothing And m_CanDeflect = False Then
@@ -501,12 +501,12 @@ L1:
     End Function
 
     Public Function SetupTransfer(ConnectionId As String, sDest As String) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.SetupTransfer
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         DealError(Err.Description & " @ SetupTransfer(" & sDest & ")")
         Resume Next
-L1:
+SkipErrorHandler:
         If Len(ConnectionId) = 0 Then
             Return New UCClient.dbResult("FAILURE", "MISSINGPARAMETER")
         End If
@@ -530,23 +530,23 @@ L1:
     End Function
 
     Public Function SetupConference(ConnectionId As String, sDest As String) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.SetupConference
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         DealError(Err.Description & " @ SetupConference(" & sDest & ")")
         Resume Next
-L1:
+SkipErrorHandler:
         ' A conference starts exactly like a consult transfer.
         Return SetupTransfer(ConnectionId, sDest)
     End Function
 
     Public Function TransferCancel(ConnectionId As String, ConsultId As String) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.TransferCancel
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         DealError(Err.Description & " @ TransferCancel")
         Resume Next
-L1:
+SkipErrorHandler:
         Dim oCon As Connection
         If Len(ConsultId) > 0 Then
             ' The same id in both arguments means the consult id is unknown. Any active call other
@@ -580,12 +580,12 @@ L1:
     End Function
 
     Public Function TransferComplete(ConnectionId As String, ConsultId As String) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.TransferComplete
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo SkipErrorHandler
+ErrorHandler:
         DealError(Err.Description & " @ TransferComplete")
         Resume Next
-L1:
+SkipErrorHandler:
         If Len(ConnectionId) = 0 Then
             Return New UCClient.dbResult("FAILURE", "MISSINGPARAMETER")
         End If

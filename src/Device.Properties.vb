@@ -27,16 +27,16 @@ Partial Public Class Device
     Implements PortSIP.SIPCallbackEvents
 
     Public Function GetProperty(ByVal sProperty As String) As Object Implements UCClient.Interfaces.IComponent.GetProperty
-        ' The handler sits above localExit and is jumped over. After an error, Resume Next
+        ' The handler sits above localStart and is jumped over. After an error, Resume Next
         ' continues at the statement after the failing one, so a failed step does not abort the
         ' lookup.
         On Error GoTo localError
-        GoTo localExit
+        GoTo localStart
 
 localError:
         Call DealError(Err.Description & " @ GetProperty")
         Resume Next
-localExit:
+localStart:
 
         ' The key is the text before the first colon, upper-cased. Adding ":" to the search means
         ' a string with no colon becomes the whole key. "area:44/20" gives key "AREA" and argument
@@ -356,11 +356,11 @@ localExit:
 
     Public Sub SetProperty(ByVal sProperty As String, ByVal value As Object) Implements UCClient.Interfaces.IComponent.SetProperty
         On Error GoTo localError
-        GoTo localExit
+        GoTo localStart
 localError:
         Call DealError(Err.Description & " @ SetProperty")
         Resume Next
-localExit:
+localStart:
 
         Select Case UCase(sProperty)
 
@@ -418,11 +418,11 @@ localExit:
 
     Public Function GetPeer(ByVal sId As String) As dbPacket Implements UCClient.Interfaces.IDevicePeers.GetPeer
         On Error GoTo localError
-        GoTo localExit
+        GoTo localStart
 localError:
         Call DealError(Err.Description & " @ GetPeer")
         Resume Next
-localExit:
+localStart:
         If m_DevUc IsNot Nothing Then
             Return m_DevUc.GetPeer(sId)
         End If
@@ -437,11 +437,11 @@ localExit:
 
     Public Function GetPeers(ByVal Filter As dbPacket) As dbPacket Implements UCClient.Interfaces.IDevicePeers.GetPeers
         On Error GoTo localError
-        GoTo localExit
+        GoTo localStart
 localError:
         Call DealError(Err.Description & " @ GetPeers")
         Resume Next
-localExit:
+localStart:
         If m_DevUc IsNot Nothing Then
             Return m_DevUc.GetPeers(Filter)
         End If
@@ -460,12 +460,12 @@ localExit:
     Public Function MakeCall(ByVal sOrigNumber As String, Optional ByVal sCustom As String = "") As dbResult
         Dim sError As String = ""
         On Error GoTo localError
-        GoTo localExit
+        GoTo localStart
 localError:
         sError = Err.Description
         DealError(sError & " @ devSIP.MakeCall(" & sOrigNumber & ")")
         Resume Next
-localExit:
+localStart:
         ' The dialled number comes from ExternalNo, but the connection is posted with the number
         ' as given, so it shows what was entered.
         Dim sNumber As String = ExternalNo(sOrigNumber)
@@ -486,11 +486,11 @@ localExit:
 
     Private Function OutboundTel(sNumber As String) As String
         On Error GoTo localError
-        GoTo localExit
+        GoTo localStart
 localError:
         Call DealError(Err.Description & " @ devSIP.OutboundTel(" & sNumber & ")")
         Resume Next
-localExit:
+localStart:
         ' Only numbers longer than an extension get the trunk prefix. If the prefix equals the
         ' country's standard access code, it is always added, even when the number already starts
         ' with it. Otherwise it is added only when missing. With prefix "9" and max length 4,
