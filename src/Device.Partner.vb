@@ -101,7 +101,6 @@ eh:
     DealError(Err.Description & " @ Configure")
     Resume Next
 cont:
-    Dim Res As dbResult
     Dim frm As New frmConfig
 
     ' The dialog reads and edits ConfigTemp through m_Device. ShowDialog blocks until the dialog
@@ -111,8 +110,7 @@ cont:
     frm.ShowDialog()
     frm.Dispose()
 
-    Res = New dbResult("SUCCESS", ConfigTemp)
-    Return res
+    Return New dbResult("SUCCESS", ConfigTemp)
 
 
   End Function
